@@ -1,0 +1,16 @@
+namespace Affaire_annuléé_ADV_2.My
+{
+    using System.CodeDom.Compiler;
+    using System.ComponentModel;
+    using System.Diagnostics;
+    using Microsoft.VisualBasic.Devices;
+
+    [GeneratedCode("MyTemplate", "10.0.0.0"), EditorBrowsable(EditorBrowsableState.Never)]
+    internal class MyComputer : Computer
+    {
+        [DebuggerHidden, EditorBrowsable(EditorBrowsableState.Never)]
+        public MyComputer()
+        {
+        }
+    }
+}
