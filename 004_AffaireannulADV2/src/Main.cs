@@ -34,9 +34,9 @@ namespace Affaire_annuléé_ADV_2
             {
                 //Recherche du fichier LOG - initialisation
                 string ApplicationDirectory = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
-                // CodeBase is a URI, so the directory comes back as "file:\..." and the prefix is
+                // CodeBase is a URI, so the directory comes back as "file:..." and the prefix is
                 // stripped to get a file path.
-                ApplicationDirectory = ApplicationDirectory.Replace("file:\\", "");
+                ApplicationDirectory = ApplicationDirectory.Replace("file:", "");
                 Flog = ApplicationDirectory + "\\aff_ann_2.log";
 
                 //Initialise SqlCommand pour les requêtes
@@ -314,7 +314,7 @@ namespace Affaire_annuléé_ADV_2
 
                 //Recherche du fichier CSV - initialisation
                 string ApplicationDirectory = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
-                ApplicationDirectory = ApplicationDirectory.Replace("file:\\", "");
+                ApplicationDirectory = ApplicationDirectory.Replace("file:", "");
                 FCsv = ApplicationDirectory + "\\aff_ann.csv";
 
                 // The file is deleted first because Ajouter_Ligne_Fichier only appends. Otherwise

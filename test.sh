@@ -1,0 +1,15 @@
+#!/usr/bin/env bash
+# Builds the whole suite, runs every test project under Mono, ends with "N passed, N failed".
+cd "$(dirname "$0")" || exit 2
+export MONO_IOMAP=all LANG=fr_FR.UTF-8
+dotnet build Suite.sln -nologo -v q || exit 1
+runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe
+passed=0; failed=0
+for dll in */tests/bin/Debug/net48/*.Tests.dll; do
+  xml=$(mktemp)
+  mono "$runner" "$dll" -noshadow -xml "$xml"
+  read -r p f < <(python3 -c 'import sys,xml.etree.ElementTree as E; a=E.parse(sys.argv[1]).getroot().find("assembly"); print(a.get("passed"), int(a.get("failed"))+int(a.get("errors")))' "$xml" 2>/dev/null || echo "0 1")
+  passed=$((passed + p)); failed=$((failed + f)); rm -f "$xml"
+done
+echo "$passed passed, $failed failed"
+[ "$failed" -eq 0 ]
