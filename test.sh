@@ -1,8 +1,12 @@
 #!/usr/bin/env bash
-# Builds the whole suite, runs every test project under Mono, ends with "N passed, N failed".
+# Builds the whole suite, starts the stand-ins, runs every test project under Mono,
+# ends with "N passed, N failed".
 cd "$(dirname "$0")" || exit 2
-export MONO_IOMAP=all LANG=fr_FR.UTF-8
 dotnet build Suite.sln -nologo -v q || exit 1
+. stubs/env.sh
+demarrer_sqlserver || exit 1
+export MAIL_LOG=$PWD/run/mail.log
+demarrer_mail "$MAIL_LOG" || exit 1
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe
 passed=0; failed=0
 for dll in */tests/bin/Debug/net48/*.Tests.dll; do
