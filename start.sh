@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts one program of the suite with the stand-ins it needs: ./start.sh affaireannul
+# Starts one program of the suite with the stand-ins it needs: ./start.sh NAME
 cd "$(dirname "$0")" || exit 2
 case "$1" in
   affaireannul)
@@ -8,5 +8,11 @@ case "$1" in
     demarrer_sqlserver && demarrer_mail || exit 1
     mono 004_AffaireannulADV2/src/bin/Debug/net48/AffaireannulADV2.exe
     sleep 1 ;;
-  *) echo "usage: ./start.sh affaireannul" >&2; exit 2 ;;
+  ihmetl)
+    dotnet build 005_IHMETL/src -nologo -v q && dotnet build stubs/SqlServer -nologo -v q || exit 1
+    . stubs/env.sh
+    creer_oracle
+    demarrer_sqlserver || exit 1
+    fenetre 005_IHMETL/src/bin/Debug/net48/IHM_ETL.exe ;;
+  *) echo "usage: ./start.sh affaireannul|ihmetl" >&2; exit 2 ;;
 esac

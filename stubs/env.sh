@@ -22,6 +22,16 @@ demarrer_sqlserver() {
   PIDS="$PIDS $!"; attendre_port 1433
 }
 
+# The Oracle stand-in's folder: one SQLite file per schema.
+creer_oracle() {
+  for f in stubs/Oracle.DataAccess/schema/*.sql; do creer_base run/oracle "$(basename "$f" .sql)" "$f"; done
+}
+
+# fenetre PROGRAM...: runs a window program, under xvfb-run when there is no display.
+fenetre() {
+  if [ -n "$DISPLAY" ]; then mono "$@"; else xvfb-run -a mono "$@"; fi
+}
+
 # demarrer_mail [FILE]: the mail stand-in prints each message (to FILE when given).
 demarrer_mail() {
   /usr/bin/python3 -u -m aiosmtpd -n -l 127.0.0.1:587 > "${1:-/dev/stdout}" 2>&1 &

@@ -408,7 +408,7 @@ Partial Public Class MainApp
             Init._CON_ORACLE_ = Nothing
             Return True
         Catch ex As Exception
-            FCT_GENE.Afficher_Erreur("Deconnexion_Oracle:" & ex.Message, Init._INI_FILE_, 1048576)
+            FCT_GENE.Afficher_Erreur("Deconnexion_Oracle:" & ex.Message, Init._LOG_FILE_, 1048576)
             Return False
         End Try
     End Function
