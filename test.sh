@@ -5,6 +5,7 @@ cd "$(dirname "$0")" || exit 2
 dotnet build Suite.sln -nologo -v q || exit 1
 . stubs/env.sh
 demarrer_sqlserver || exit 1
+export SUITE_RUN=$PWD/run
 export MAIL_LOG=$PWD/run/mail.log
 demarrer_mail "$MAIL_LOG" || exit 1
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe

@@ -4,6 +4,7 @@ mkdir -p run
 PIDS=""
 grep -q "sql-server.example" /etc/hosts || echo "127.0.0.1 sql-server.example mail-server.example" >> /etc/hosts
 
+# The SQL Server stand-in reaches the Oracle stand-in's folder as SS_HABICOPY and SS_TELRIRIA.
 # creer_base FOLDER DB SCHEMA.sql...: creates the SQLite file from the schemas when missing.
 creer_base() {
   [ -f "$1/$2.db" ] && return
@@ -16,7 +17,9 @@ attendre_port() {
 }
 
 demarrer_sqlserver() {
-  creer_base run/sqlserver Pilotage 004_AffaireannulADV2/src/sql/Pilotage.sql
+  creer_base run/sqlserver Pilotage 004_AffaireannulADV2/src/sql/Pilotage.sql 001_ENGINEETL/src/sql/Parametres.sql
+  for f in stubs/SqlServer/cosmos/*.sql; do creer_base run/cosmos "$(basename "$f" .sql)" "$f"; done
+  creer_oracle
   creer_base run/sqlserver Extract_CH 004_AffaireannulADV2/src/sql/Extract_CH.sql
   mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe > run/sqlserver.log 2>&1 &
   PIDS="$PIDS $!"; attendre_port 1433

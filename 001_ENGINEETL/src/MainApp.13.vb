@@ -244,7 +244,7 @@ Partial Public Class MainApp
             ChaineSQL += "set @MyString =  '"
             ' char(39) puts quotes around the type label inside @MyString. REPLACE then doubles
             ' them, so they reach the remote query as a quoted literal.
-            ChaineSQL += "SELECT HABFOU.HABFOURSERVICECH.FOURNISSEUR_ID, HABFOU.HABFOURSERVICECH.RAISONSOCIALE, HABFOU.HABFOURSERVICECH.NOMFOURNISSEUR, HABFOU.HABFOURSERVICECH.PRENOMFOURNISSEUR, HABFOU.HABFOURSERVICECH.SIRET, HABFOU.HABFOURSERVICECH.SIREN, ' + char(39) + 'Fournisseur de service' + char(39) + ' AS Type_Fournisseur, HABFOU.HABFOURSERVICECH.DATCREATION, HABFOU.HABFOURSERVICECH.SAOUSTRAITANT, HABFOU.HABFOURSERVICECH.EXEMPTETVA "
+            ChaineSQL += "SELECT HABFOU.HABFOURSERVICECH.FOURNISSEUR_ID, HABFOU.HABFOURSERVICECH.RAISONSOCIALE, HABFOU.HABFOURSERVICECH.NOMFOURNISSEUR, HABFOU.HABFOURSERVICECH.PRENOMFOURNISSEUR, HABFOU.HABFOURSERVICECH.SIRET, HABFOU.HABFOURSERVICECH.SIREN, ' + char(39) + 'Fournisseur de service' + char(39) + ' AS Type_Fournisseur, HABFOU.HABFOURSERVICECH.DATCREATION, HABFOU.HABFOURSERVICECH.SOUSTRAITANT, HABFOU.HABFOURSERVICECH.EXEMPTETVA "
             ChaineSQL += "FROM HABFOU.HABFOURSERVICECH' "
             ChaineSQL += "set @MyString =  N' INSERT INTO Fournisseurs ( Fournisseur_ID, Raison_Sociale, Nom_Fournisseur, Prenom_Fournisseur, Siret, Siren, Type_Fournisseur, Date_Creation, Sous_Traitant, Exempte_TVA ) "
             ChaineSQL += " SELECT * FROM OPENQUERY(SS_HABICOPY,''' + REPLACE(@MyString, '''', '''''') + ''')' "

@@ -162,7 +162,7 @@ Partial Public Class MainApp
                     Application_Param.Requete_Modifier(ChaineSQL)
                     Init._CON_SQLSERVER_.Reader.MoveNext()
                     BOOL_GROUPAGE = False
-                    BOOL_SIGNATAIRE = True
+                    BOOL_SIGNATAIRE = False
                     RaiseEvent Statut_Actu("StructureCCH : Modif données 2/4 - " & numrecord & "/" & Init._CON_SQLSERVER_.Reader.RecordCount)
 
                 Loop

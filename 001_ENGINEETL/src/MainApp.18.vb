@@ -173,11 +173,11 @@ Partial Public Class MainApp
                         ' skips it and goes straight to the Catch.
                         Deconnexion_SQLServer()
 
-                    Else
-                        Afficher_Erreur("La base de données Habicopy n'est pas à jour", Init._LOG_FILE_, 1048576)
-                        MsgBox("La base de données Habicopy n'est pas à jour")
                     End If
 
+                Else
+                    Afficher_Erreur("La base de données Habicopy n'est pas à jour", Init._LOG_FILE_, 1048576)
+                    MsgBox("La base de données Habicopy n'est pas à jour")
                 End If
 
                 'Deconnexion Oracle

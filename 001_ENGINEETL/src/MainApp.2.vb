@@ -384,6 +384,8 @@ Partial Public Class MainApp
             Me.Init._CON_SQLSERVER_.Requete_Modifier(sSQL)
             RaiseEvent Statut_Actu("Affaire_Mercatique : Modif Champs 5/5")
 
+            Ref_Client()
+
             'Modification du 02/02/2016
             'Récupération du champ Est_Societaire
             'Pour le type étude Service

@@ -307,6 +307,7 @@ Partial Public Class MainApp
             RaiseEvent Send_Message("Proposition : Données récupèrées")
 
             ChaineSQL = "UPDATE Proposition SET Montant_Travaux_TTC=0 WHERE Montant_Travaux_TTC IS NULL"
+            Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
 
             Return True
         Catch ex As Exception

@@ -26,9 +26,9 @@ public class LancerTests
     public void Lancer_copies_the_cancelled_affairs_once_writes_the_csv_and_mails_it()
     {
         Executer("Pilotage", "DELETE FROM Affaire_Travaux; " +
-            "INSERT INTO Affaire_Travaux VALUES ('A001', 'Affaire annulée', 'Prix', NULL, '2025-03-01'); " +
-            "INSERT INTO Affaire_Travaux VALUES ('A002', 'Affaire annulée', 'Délai', NULL, '2026-01-10'); " +
-            "INSERT INTO Affaire_Travaux VALUES ('A003', 'Affaire signée', 'Aucun', NULL, '2026-01-10');");
+            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A001', 'Affaire annulée', 'Prix', NULL, '2025-03-01'); " +
+            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A002', 'Affaire annulée', 'Délai', NULL, '2026-01-10'); " +
+            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A003', 'Affaire signée', 'Aucun', NULL, '2026-01-10');");
         Executer("Extract_CH", "DELETE FROM Affaire_annulee_ADV2");
         string mailLog = Environment.GetEnvironmentVariable("MAIL_LOG");
         long mailAvant = new FileInfo(mailLog).Length;

@@ -1,6 +1,7 @@
 ' Stand-in for the SQL Server server: a console program that speaks enough TDS on 127.0.0.1
 ' for Mono's System.Data.SqlClient, and runs the statements on SQLite files, one per database
-' (<data folder>/<Database>.db). Settings (SqlServer.exe.config): Port, DataFolder.
+' (<data folder>/<Database>.db). Settings (SqlServer.exe.config): Port, DataFolder, and one key per
+' linked server naming its folder of SQLite files, one per schema.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -18,6 +19,7 @@ Module SqlServer
         Dim Port As Integer = CInt(If(ConfigurationManager.AppSettings("Port"), "1433"))
         DataFolder = If(ConfigurationManager.AppSettings("DataFolder"), "data")
         Directory.CreateDirectory(DataFolder)
+        Fonctions_Sql.Enregistrer()
         Dim Ecoute As New TcpListener(IPAddress.Loopback, Port)
         Ecoute.Start()
         Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & Port & ", data in " & Path.GetFullPath(DataFolder))
@@ -200,32 +202,19 @@ Public Class Session
         Dim W As New Jetons()
         Dim JetonFin As Byte = If(Rpc, CByte(&HFE), CByte(&HFD))
         Try
-            Using Cmd As New SqliteCommand(Traduire(Sql), Cn)
-                If Params IsNot Nothing Then
-                    For Each P As KeyValuePair(Of String, Object) In Params
-                        Cmd.Parameters.AddWithValue(P.Key, Valeur_Sqlite(P.Value))
-                    Next
-                End If
-                Dim Resultats As New List(Of Resultat)
-                Dim Modifiees As Integer
-                Using R As SqliteDataReader = Cmd.ExecuteReader()
-                    Do
-                        If R.FieldCount > 0 Then Resultats.Add(New Resultat(R))
-                    Loop While R.NextResult()
-                    Modifiees = R.RecordsAffected
-                End Using
-                For Each Res As Resultat In Resultats
-                    Res.Ecrire(W, Collation)
-                    W.Octets(Fin(If(Rpc, CByte(&HFF), CByte(&HFD)), &H11, &HC1, Res.Lignes.Count))
-                Next
-                If Rpc Then W.Octet(&H79) : W.Entier(0)
-                If Modifiees >= 0 Then
-                    W.Octets(Fin(JetonFin, &H10, 0, Modifiees))
-                Else
-                    W.Octets(Fin(JetonFin, 0, 0, 0))
-                End If
-            End Using
-        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+            Dim L As New Lot(Cn, Base, Attachees, Params)
+            L.Executer(Sql)
+            For Each Res As Resultat In L.Resultats
+                Res.Ecrire(W, Collation)
+                W.Octets(Fin(If(Rpc, CByte(&HFF), CByte(&HFD)), &H11, &HC1, Res.Lignes.Count))
+            Next
+            If Rpc Then W.Octet(&H79) : W.Entier(0)
+            If L.Modifiees >= 0 Then
+                W.Octets(Fin(JetonFin, &H10, 0, L.Modifiees))
+            Else
+                W.Octets(Fin(JetonFin, 0, 0, 0))
+            End If
+        Catch ex As Exception
             Console.WriteLine("Erreur : " & ex.Message & " dans " & Sql)
             W = New Jetons()
             Dim E As New Jetons()
@@ -242,56 +231,6 @@ Public Class Session
         Dim W As New Jetons()
         W.Octet(Jeton) : W.Court(Etat) : W.Court(Commande) : W.Long(Nombre)
         Return W.Tableau
-    End Function
-
-    ' A parameter whose text is a dd/MM/yyyy date is stored as an ISO date.
-    Private Shared Function Valeur_Sqlite(V As Object) As Object
-        If TypeOf V Is String Then
-            Dim M As Match = Regex.Match(CStr(V), "^(\d{2})/(\d{2})/(\d{4})$")
-            If M.Success Then Return M.Groups(3).Value & "-" & M.Groups(2).Value & "-" & M.Groups(1).Value
-        ElseIf TypeOf V Is DateTime Then
-            Return Texte_Date(CDate(V))
-        ElseIf TypeOf V Is Boolean Then
-            Return If(CBool(V), 1, 0)
-        ElseIf TypeOf V Is Decimal Then
-            Return CDbl(V)
-        End If
-        Return V
-    End Function
-
-    Public Shared Function Texte_Date(D As DateTime) As String
-        Return If(D.TimeOfDay = TimeSpan.Zero, D.ToString("yyyy-MM-dd"), D.ToString("yyyy-MM-dd HH:mm:ss"))
-    End Function
-
-    ' Db.dbo.T reaches Db.db (ATTACH), dbo.T is T, INFORMATION_SCHEMA.TABLES comes from sqlite_master.
-    Private Function Traduire(Sql As String) As String
-        Sql = Hors_Chaines(Sql, Function(S) Regex.Replace(S, "\b(\w+)\.dbo\.", AddressOf Nom_Base, RegexOptions.IgnoreCase))
-        Sql = Hors_Chaines(Sql, Function(S) Regex.Replace(S, "\bdbo\.", "", RegexOptions.IgnoreCase))
-        Sql = Hors_Chaines(Sql, Function(S) Regex.Replace(S, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table')", RegexOptions.IgnoreCase))
-        Return Sql
-    End Function
-
-    Private Function Nom_Base(M As Match) As String
-        Dim Nom As String = M.Groups(1).Value
-        If String.Equals(Nom, Base, StringComparison.OrdinalIgnoreCase) Then Return ""
-        If Not Attachees.Contains(Nom.ToUpperInvariant()) Then
-            Using Cmd As New SqliteCommand("ATTACH DATABASE @f AS [" & Nom & "]", Cn)
-                Cmd.Parameters.AddWithValue("@f", Path.Combine(DataFolder, Nom & ".db"))
-                Cmd.ExecuteNonQuery()
-            End Using
-            Attachees.Add(Nom.ToUpperInvariant())
-        End If
-        Return Nom & "."
-    End Function
-
-    ' Applies a rewrite to the parts of the text that lie outside string literals.
-    Public Shared Function Hors_Chaines(Sql As String, Reecrire As Func(Of String, String)) As String
-        Dim Sb As New StringBuilder()
-        Dim Parties As String() = Regex.Split(Sql, "('(?:[^']|'')*')")
-        For I As Integer = 0 To Parties.Length - 1
-            Sb.Append(If(I Mod 2 = 0, Reecrire(Parties(I)), Parties(I)))
-        Next
-        Return Sb.ToString()
     End Function
 
 #End Region
@@ -363,7 +302,7 @@ Public Class Resultat
                         W.Entier(CInt((D.Date - New DateTime(1900, 1, 1)).TotalDays))
                         W.Entier(CInt(Math.Round(D.TimeOfDay.TotalMilliseconds * 0.3)))
                     Case Else
-                        Dim B As Byte() = Encoding.Unicode.GetBytes(If(TypeOf V Is DateTime, Session.Texte_Date(CDate(V)), Convert.ToString(V, Globalization.CultureInfo.InvariantCulture)))
+                        Dim B As Byte() = Encoding.Unicode.GetBytes(If(TypeOf V Is DateTime, Lot.Texte_Date(CDate(V)), Convert.ToString(V, Globalization.CultureInfo.InvariantCulture)))
                         W.Long(B.Length)
                         If B.Length > 0 Then W.Entier(B.Length) : W.Octets(B)
                         W.Entier(0)

@@ -1,0 +1,44 @@
+Imports System.IO
+Imports Mono.Data.Sqlite
+
+Public Class Chargements_Tests
+
+    <Fact>
+    Public Sub Un_passage_remplit_l_entrepot_puis_le_transfert_copie_dans_Pilotage()
+        Dim M As New Moteur()
+        M.Sources_A_Jour()
+        ' declare / EXEC OPENQUERY(SS_HABICOPY): Produit_Torvevan joins the order to its affair.
+        M.Oracle("HABAFF", "INSERT INTO HABAFFAIRE (AFFAIRE_ID, AFFAIRECLIENT) VALUES (1, 'A0000001');" &
+                 "INSERT INTO HABPRODCAMIF (PRODCAMIF_ID, AFFAIRE_ID, MTHT, MTTTC, TXTVA, NUMCOMMANDE, DATCOMMANDE) VALUES (11, 1, 100, 120, 20, 'CMD1', '2026-01-05');" &
+                 "INSERT INTO HABPRODCAMIF (PRODCAMIF_ID, AFFAIRE_ID, MTHT, MTTTC, TXTVA, NUMCOMMANDE, DATCOMMANDE) VALUES (12, 9, 50, 60, 20, 'CMD9', '2026-01-06')")
+        ' SELECT * INTO from SS_TELRIRIA: COD_Support copies HABCODSUPPORT.
+        M.Oracle("HABAFF", "INSERT INTO HABCODSUPPORT (CODSUPPORT_ID, LIBELLE, CODAPPEL) VALUES (7, 'Salon', 'FV01')")
+        ' Param_Facture rows drive Facture_Client_Service: type 5 is listed, type 6 is not.
+        M.Oracle("HABFACC", "INSERT INTO HABTYPFACTURESCLIENT (TYPFACTURE_ID, LIBELLETYPFACTURE) VALUES (5, 'Service');" &
+                 "INSERT INTO HABFACTURECLIENTS (FACTURECLIENT_ID, TYPFACTURE_ID, AFFAIRECLIENT, NUMFACTURECLIENT) VALUES (51, 5, 'A0000001', 'FC51');" &
+                 "INSERT INTO HABFACTURECLIENTS (FACTURECLIENT_ID, TYPFACTURE_ID, AFFAIRECLIENT, NUMFACTURECLIENT) VALUES (61, 6, 'A0000001', 'FC61');" &
+                 "INSERT INTO HABFACTCLIENTMTS (FACTURECLIENT_ID, MTHT, TAUXTVA, MTTTC) VALUES (51, 100, 20, 120);" &
+                 "INSERT INTO HABFACTCLIENTMTS (FACTURECLIENT_ID, MTHT, TAUXTVA, MTTTC) VALUES (61, 10, 20, 12)")
+        Moteur.Entrepot("DROP TABLE IF EXISTS Param_Facture; DROP TABLE IF EXISTS Param_Affaire; DROP TABLE IF EXISTS Param_Penalite;" &
+                        File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Parametres.sql")) &
+                        "INSERT INTO Param_Facture (Type_Facture_ID, Facture, Facture_Service, Categorie_Facture, Libelle_Facture) VALUES ('5', 'Client', 1, 'Service', 'Bilan')")
+
+        M.Lancer(5)
+
+        Assert.Contains("Main_Produit_Torvevan : True", M.Travaux)
+        Assert.Equal({"A0000001;120;CMD1"}, Moteur.Entrepot("SELECT Num_Affaire + ';' + CAST(CAST(Montant_TTC AS int) AS varchar) + ';' + Num_Commande FROM Produit_Torvevan").ToArray())
+        Assert.Equal({"7;Salon;FV01"}, Moteur.Entrepot("SELECT CAST(CODSUPPORT_ID AS varchar) + ';' + LIBELLE + ';' + CODAPPEL FROM COD_Support").ToArray())
+        Assert.Contains("Main_Facture_Client_Service : True", M.Travaux)
+        Assert.Equal({"FC51"}, Moteur.Entrepot("SELECT Num_Facture FROM Facture_Client_Service").ToArray())
+
+        Dim Pilotage As String = Path.Combine(M.Dossier, "BDD_Pilotage.mdb")
+        M.Transferer(Pilotage)
+
+        Assert.Contains("Transfert_Access : True", M.Travaux)
+        Using Cn As New SqliteConnection("Data Source=" & Pilotage)
+            Cn.Open()
+            Assert.Equal("CMD1", New SqliteCommand("SELECT Num_Commande FROM Produit_Torvevan", Cn).ExecuteScalar())
+        End Using
+    End Sub
+
+End Class
