@@ -14,5 +14,10 @@ case "$1" in
     creer_oracle
     demarrer_sqlserver || exit 1
     fenetre 005_IHMETL/src/bin/Debug/net48/IHM_ETL.exe ;;
-  *) echo "usage: ./start.sh affaireannul|ihmetl" >&2; exit 2 ;;
+  exporthebdosage)
+    dotnet build 006_ExportHebdoSage/src -nologo -v q || exit 1
+    . stubs/env.sh
+    creer_base run/access/BDD_Pilotage.mdb 006_ExportHebdoSage/src/sql/BDD_Pilotage.sql
+    fenetre 006_ExportHebdoSage/src/bin/Debug/net48/Export_Hebdo_Sage.exe ;;
+  *) echo "usage: ./start.sh affaireannul|ihmetl|exporthebdosage" >&2; exit 2 ;;
 esac

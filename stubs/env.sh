@@ -5,10 +5,10 @@ PIDS=""
 grep -q "sql-server.example" /etc/hosts || echo "127.0.0.1 sql-server.example mail-server.example" >> /etc/hosts
 
 # The SQL Server stand-in reaches the Oracle stand-in's folder as SS_HABICOPY and SS_TELRIRIA.
-# creer_base FOLDER DB SCHEMA.sql...: creates the SQLite file from the schemas when missing.
+# creer_base FILE SCHEMA.sql...: creates the SQLite file from the schemas when missing.
 creer_base() {
-  [ -f "$1/$2.db" ] && return
-  mkdir -p "$1"; cat "${@:3}" | sqlite3 "$1/$2.db"
+  [ -f "$1" ] && return
+  mkdir -p "$(dirname "$1")"; cat "${@:2}" | sqlite3 "$1"
 }
 
 attendre_port() {
@@ -17,17 +17,17 @@ attendre_port() {
 }
 
 demarrer_sqlserver() {
-  creer_base run/sqlserver Pilotage 004_AffaireannulADV2/src/sql/Pilotage.sql 001_ENGINEETL/src/sql/Parametres.sql
-  for f in stubs/SqlServer/cosmos/*.sql; do creer_base run/cosmos "$(basename "$f" .sql)" "$f"; done
+  creer_base run/sqlserver/Pilotage.db 004_AffaireannulADV2/src/sql/Pilotage.sql 001_ENGINEETL/src/sql/Parametres.sql
+  for f in stubs/SqlServer/cosmos/*.sql; do creer_base "run/cosmos/$(basename "$f" .sql).db" "$f"; done
   creer_oracle
-  creer_base run/sqlserver Extract_CH 004_AffaireannulADV2/src/sql/Extract_CH.sql
+  creer_base run/sqlserver/Extract_CH.db 004_AffaireannulADV2/src/sql/Extract_CH.sql
   mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe > run/sqlserver.log 2>&1 &
   PIDS="$PIDS $!"; attendre_port 1433
 }
 
 # The Oracle stand-in's folder: one SQLite file per schema.
 creer_oracle() {
-  for f in stubs/Oracle.DataAccess/schema/*.sql; do creer_base run/oracle "$(basename "$f" .sql)" "$f"; done
+  for f in stubs/Oracle.DataAccess/schema/*.sql; do creer_base "run/oracle/$(basename "$f" .sql).db" "$f"; done
 }
 
 # fenetre PROGRAM...: runs a window program, under xvfb-run when there is no display.

@@ -86,6 +86,7 @@ Partial Class Frm_Main
         Me.lbl_int_client_ok.Name = "lbl_int_client_ok"
         Me.lbl_int_client_ok.Size = New System.Drawing.Size(0, 24)
         Me.lbl_int_client_ok.TabIndex = 3
+        Me.lbl_int_client_ok.Text = "Terminé"
         '
         'Label4
         '

@@ -8,12 +8,21 @@ Option Explicit On
 Module Paramètres
     'Parametres generaux
     Public Const _FICHIER_INI_ As String = "Export_Hebdo_Sage.ini"
+    Public Path_Ini As String
+
+    'BDD
+    Public _DB_SAGE_ As String
+    Public _REQUETE_CLIENT_PILOTAGE_ As String
+    Public _MAXTIMEOUT_ As String
+    Public _SAGE_USERNAME_FICHIER_ As String
+    Public _SAGE_PASSWORD_FICHIER_ As String
 
     'Parametres Fichier Export Interface_Client
     Public Separateur As String
 
     'Sortie fichier Hebdo_Client
     Public Fichier_Hebdo_Client_Sortie As String
+    Public Chemin_Fichier_Hebdo_Client As String
 
     'connexion pilotage 
     Public _FICHIER_LOG_ As String

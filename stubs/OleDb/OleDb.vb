@@ -1,0 +1,175 @@
+' Stand-in for the Jet OLE DB provider (Mono's System.Data.OleDb throws NotImplementedException):
+' compiled into each program that uses OleDb, where these types shadow the framework's. "Data Source"
+' names the SQLite file that stands for the .mdb; Jet's "?" parameters are bound by position; the
+' Jet functions that the programs' SQL calls (DateAdd, Date, Len) are SQLite functions.
+Imports System.Data.Common
+Imports System.Globalization
+Imports Mono.Data.Sqlite
+
+Namespace Global.System.Data.OleDb
+
+    Public Class OleDbConnection
+        Implements IDisposable
+
+        Friend Sqlite As SqliteConnection
+        Private ReadOnly Fichier As String
+
+        Shared Sub New()
+            SqliteFunction.RegisterFunction(GetType(Jet_DateAdd))
+            SqliteFunction.RegisterFunction(GetType(Jet_Date))
+            SqliteFunction.RegisterFunction(GetType(Jet_Len))
+        End Sub
+
+        Public Sub New(ByVal ConnectionString As String)
+            Dim B As New DbConnectionStringBuilder() With {.ConnectionString = ConnectionString}
+            Fichier = CStr(B("Data Source")).Replace("\"c, "/"c)
+        End Sub
+
+        Public Sub Open()
+            If Not IO.File.Exists(Fichier) Then Throw New OleDbException("Could not find file '" & Fichier & "'.")
+            Sqlite = New SqliteConnection("Data Source=" & Fichier)
+            Sqlite.Open()
+        End Sub
+
+        Public Sub Close()
+            If Sqlite IsNot Nothing Then Sqlite.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
+        End Sub
+    End Class
+
+    Public Class OleDbParameterCollection
+        Friend ReadOnly Valeurs As New List(Of Object)
+
+        Public Function AddWithValue(ByVal parameterName As String, ByVal value As Object) As Object
+            Valeurs.Add(value)
+            Return value
+        End Function
+    End Class
+
+    Public Class OleDbCommand
+        Implements IDisposable
+
+        Public Property CommandText As String
+        Public Property Connection As OleDbConnection
+        Public ReadOnly Property Parameters As New OleDbParameterCollection
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal cmdText As String, ByVal connection As OleDbConnection)
+            CommandText = cmdText
+            Me.Connection = connection
+        End Sub
+
+        Private Function Commande() As SqliteCommand
+            Dim Cmd As New SqliteCommand(CommandText, Connection.Sqlite)
+            For Each V As Object In Parameters.Valeurs
+                If TypeOf V Is DateTime Then
+                    V = CDate(V).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture).Replace(" 00:00:00", "")
+                ElseIf TypeOf V Is Boolean Then
+                    V = If(CBool(V), -1, 0)
+                ElseIf V Is Nothing Then
+                    V = DBNull.Value
+                End If
+                Cmd.Parameters.Add(New SqliteParameter() With {.Value = V})
+            Next
+            Return Cmd
+        End Function
+
+        Public Function ExecuteReader() As OleDbDataReader
+            Try
+                Return New OleDbDataReader(Commande().ExecuteReader())
+            Catch ex As SqliteException
+                Throw New OleDbException(ex.Message)
+            End Try
+        End Function
+
+        Public Function ExecuteNonQuery() As Integer
+            Try
+                Using Cmd As SqliteCommand = Commande()
+                    Return Cmd.ExecuteNonQuery()
+                End Using
+            Catch ex As SqliteException
+                Throw New OleDbException(ex.Message)
+            End Try
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    Public Class OleDbDataReader
+        Implements IDisposable
+
+        Private ReadOnly R As SqliteDataReader
+
+        Friend Sub New(ByVal Reader As SqliteDataReader)
+            R = Reader
+        End Sub
+
+        Public Function Read() As Boolean
+            Return R.Read()
+        End Function
+
+        Default Public ReadOnly Property Item(ByVal Index As Object) As Object
+            Get
+                If TypeOf Index Is String Then Return R(CStr(Index))
+                Return R(CInt(Index))
+            End Get
+        End Property
+
+        Public Sub Close()
+            R.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
+        End Sub
+    End Class
+
+    Public Class OleDbException
+        Inherits Exception
+        Public Sub New(ByVal Message As String)
+            MyBase.New(Message)
+        End Sub
+    End Class
+
+    ' DateAdd(interval, number, date): 'd' days, 'm' months, 'yyyy' years, 'ww' weeks.
+    <SqliteFunction(Name:="DateAdd", Arguments:=3, FuncType:=FunctionType.Scalar)>
+    Public Class Jet_DateAdd
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(ByVal args As Object()) As Object
+            If IsDBNull(args(2)) Then Return DBNull.Value
+            Dim D As DateTime = DateTime.Parse(Convert.ToString(args(2), CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
+            Dim N As Integer = Convert.ToInt32(args(1), CultureInfo.InvariantCulture)
+            Select Case CStr(args(0)).ToLowerInvariant()
+                Case "yyyy" : D = D.AddYears(N)
+                Case "m" : D = D.AddMonths(N)
+                Case "ww" : D = D.AddDays(7 * N)
+                Case Else : D = D.AddDays(N)
+            End Select
+            Return D.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+        End Function
+    End Class
+
+    <SqliteFunction(Name:="Date", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class Jet_Date
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(ByVal args As Object()) As Object
+            Return DateTime.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+        End Function
+    End Class
+
+    <SqliteFunction(Name:="Len", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class Jet_Len
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(ByVal args As Object()) As Object
+            If IsDBNull(args(0)) Then Return DBNull.Value
+            Return CLng(Convert.ToString(args(0), CultureInfo.InvariantCulture).Length)
+        End Function
+    End Class
+
+End Namespace
