@@ -19,5 +19,15 @@ case "$1" in
     . stubs/env.sh
     creer_base run/access/BDD_Pilotage.mdb 006_ExportHebdoSage/src/sql/BDD_Pilotage.sql
     fenetre 006_ExportHebdoSage/src/bin/Debug/net48/Export_Hebdo_Sage.exe ;;
-  *) echo "usage: ./start.sh affaireannul|ihmetl|exporthebdosage" >&2; exit 2 ;;
+  exportsage)
+    dotnet build 002_ExportSage/src -nologo -v q || exit 1
+    . stubs/env.sh
+    creer_base run/access/BDD_Compta.mdb 002_ExportSage/src/sql/BDD_Compta.sql
+    creer_base run/access/BDD_Pilotage.mdb 006_ExportHebdoSage/src/sql/BDD_Pilotage.sql
+    mkdir -p run/sage/source run/sage/destination run/sage/sauvegarde run/sage/eat
+    touch run/Export_Sage.log
+    demarrer_mail || exit 1
+    fenetre 002_ExportSage/src/bin/Debug/net48/Export_Sage.exe "$2"
+    sleep 1 ;;
+  *) echo "usage: ./start.sh affaireannul|ihmetl|exporthebdosage|exportsage" >&2; exit 2 ;;
 esac

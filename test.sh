@@ -12,7 +12,12 @@ runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools
 passed=0; failed=0
 for dll in */tests/bin/Debug/net48/*.Tests.dll; do
   xml=$(mktemp)
-  mono "$runner" "$dll" -noshadow -xml "$xml"
+  # 002 writes into its window's log pane: its tests get a display; the others none, so that a
+  # message box fails at once instead of waiting.
+  case "$dll" in
+    002_*) xvfb-run -a mono "$runner" "$dll" -noshadow -xml "$xml" ;;
+    *) env -u DISPLAY mono "$runner" "$dll" -noshadow -xml "$xml" ;;
+  esac
   read -r p f < <(python3 -c 'import sys,xml.etree.ElementTree as E; a=E.parse(sys.argv[1]).getroot().find("assembly"); print(a.get("passed"), int(a.get("failed"))+int(a.get("errors")))' "$xml" 2>/dev/null || echo "0 1")
   passed=$((passed + p)); failed=$((failed + f)); rm -f "$xml"
 done

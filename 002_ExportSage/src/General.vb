@@ -126,15 +126,17 @@ Module General
 
 
             If EXEC_CLI_EAT = "O" Then
-                Afficher_Erreur("Parcourir_Fichier_FacPartEat : DEBUT")
+                Afficher_Erreur("Parcourir_Fichier_FacCliEat : DEBUT")
                 Parcourir_Fichier_FacCliEat()
-                Afficher_Erreur("Parcourir_Fichier_FacPartEat : TERMINE")
+                Afficher_Erreur("Parcourir_Fichier_FacCliEat : TERMINE")
             End If
 
 
             ' The merge runs on every pass, whatever the step flags are. It runs last so the batch
             ' file sees the files written above.
             Fusion_Fichiers_EAT()
+
+            Envoie_Mail()
 
             ' End stops the process at once after the form is closed.
             If Auto_quitter = "1" Then

@@ -343,8 +343,8 @@ Module Parametres
 
             Fichier_adchalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_adchalbe")
             Fichier_bachalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_bachalbe")
-            Fichier_bechalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_fochalbe")
-            Fichier_fochalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_bechalbe")
+            Fichier_bechalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_bechalbe")
+            Fichier_fochalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_fochalbe")
             Fichier_lichalbe = CIni.GetCle(Fichier, "FICHIERS", "Fichier_lichalbe")
 
             ' -BDD

@@ -24,7 +24,7 @@ Module Structures_Part
         Dim En_Tete As String
         Dim Mode_Reglement As String
         Dim En_Tete_2 As String
-        Dim Num_Facture_VALTEDOR As String
+        Dim Num_Facture_GEOD As String
         Dim Num_Chantier As String
         Dim Date_Creation_Facture As String
         Dim Date_Echeance_Facture As String

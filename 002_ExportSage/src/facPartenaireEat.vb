@@ -38,6 +38,7 @@ Module facPartenaireEat
                     '*************************
                     With Ligne_Org.Ligne_Part_TTC.En_Tete_Generale
                         .SIRET = Ligne_Split(0)
+                        .SIREN = Mid$(Ligne_Split(0), 1, 9)
                         .Num_Fact_Part = Ligne_Split(1)
                         .Date_Facture = Ligne_Split(2)
                         .Num_Facture_GEOD = Ligne_Split(6)

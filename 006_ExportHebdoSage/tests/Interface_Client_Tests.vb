@@ -22,11 +22,11 @@ Public Class Interface_Client_Tests
             Next
             ' C1: a works affair in a counted state; C4: the same, updated before the window;
             ' C5: an affair in an excluded state.
-            Sql &= "INSERT INTO Affaire_Travaux VALUES ('T1', 'C1', 'Opération en cours'); INSERT INTO Affaire_Travaux VALUES ('T1B', 'C1', 'Chantier signé');"
-            Sql &= "INSERT INTO Affaire_Travaux VALUES ('T4', 'C4', 'Opération en cours'); INSERT INTO Affaire_Travaux VALUES ('T5', 'C5', 'Sans suite');"
+            Sql &= "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Etat_Affaire) VALUES ('T1', 'C1', 'Opération en cours'); INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Etat_Affaire) VALUES ('T1B', 'C1', 'Chantier signé');"
+            Sql &= "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Etat_Affaire) VALUES ('T4', 'C4', 'Opération en cours'); INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Etat_Affaire) VALUES ('T5', 'C5', 'Sans suite');"
             ' C2: a worksite signed inside the window in a counted state; C3: a "Bilan avant achat" service invoice.
-            Sql &= "INSERT INTO Chantier VALUES ('H2', 'C2', 'Réceptionnée avec réserves', '" & Jour(-1) & "');"
-            Sql &= "INSERT INTO Affaire_Service VALUES ('S3', 'C3', 'Bilan avant achat'); INSERT INTO Facture_Client_Service VALUES ('S3', '" & Jour(-3) & "')"
+            Sql &= "INSERT INTO Chantier (Num_Affaire, Num_Client, Etat_Affaire, Date_Sign_CH) VALUES ('H2', 'C2', 'Réceptionnée avec réserves', '" & Jour(-1) & "');"
+            Sql &= "INSERT INTO Affaire_Service (Num_Affaire_Service, Num_Client, Type_Travaux_Habitat) VALUES ('S3', 'C3', 'Bilan avant achat'); INSERT INTO Facture_Client_Service VALUES ('S3', '" & Jour(-3) & "')"
             Using Cmd As New SqliteCommand(Sql, Cn)
                 Cmd.ExecuteNonQuery()
             End Using

@@ -81,7 +81,11 @@ Namespace Global.System.Data.OleDb
 
         Public Function ExecuteReader() As OleDbDataReader
             Try
-                Return New OleDbDataReader(Commande().ExecuteReader())
+                Using Cmd As SqliteCommand = Commande()
+                    Using R As SqliteDataReader = Cmd.ExecuteReader()
+                        Return New OleDbDataReader(R)
+                    End Using
+                End Using
             Catch ex As SqliteException
                 Throw New OleDbException(ex.Message)
             End Try
@@ -101,28 +105,43 @@ Namespace Global.System.Data.OleDb
         End Sub
     End Class
 
+    ' The rows are read whole when the command runs, so that no SQLite statement holds the file
+    ' while the programs write through another connection, as Jet lets them.
     Public Class OleDbDataReader
         Implements IDisposable
 
-        Private ReadOnly R As SqliteDataReader
+        Private ReadOnly Noms As New List(Of String)
+        Private ReadOnly Lignes As New List(Of Object())
+        Private Position As Integer = -1
 
-        Friend Sub New(ByVal Reader As SqliteDataReader)
-            R = Reader
+        Friend Sub New(ByVal R As SqliteDataReader)
+            For I As Integer = 0 To R.FieldCount - 1
+                Noms.Add(R.GetName(I))
+            Next
+            While R.Read()
+                Dim Valeurs(R.FieldCount - 1) As Object
+                R.GetValues(Valeurs)
+                Lignes.Add(Valeurs)
+            End While
         End Sub
 
         Public Function Read() As Boolean
-            Return R.Read()
+            Position += 1
+            Return Position < Lignes.Count
         End Function
 
         Default Public ReadOnly Property Item(ByVal Index As Object) As Object
             Get
-                If TypeOf Index Is String Then Return R(CStr(Index))
-                Return R(CInt(Index))
+                If TypeOf Index Is String Then
+                    Dim I As Integer = Noms.FindIndex(Function(N) String.Equals(N, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                    If I < 0 Then Throw New IndexOutOfRangeException(CStr(Index))
+                    Return Lignes(Position)(I)
+                End If
+                Return Lignes(Position)(CInt(Index))
             End Get
         End Property
 
         Public Sub Close()
-            R.Close()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -163,12 +182,14 @@ Namespace Global.System.Data.OleDb
         End Function
     End Class
 
+    ' Jet compares a number with a text by value; the programs compare Len with text ('14'), so
+    ' the length comes back as text.
     <SqliteFunction(Name:="Len", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Public Class Jet_Len
         Inherits SqliteFunction
         Public Overrides Function Invoke(ByVal args As Object()) As Object
             If IsDBNull(args(0)) Then Return DBNull.Value
-            Return CLng(Convert.ToString(args(0), CultureInfo.InvariantCulture).Length)
+            Return Convert.ToString(args(0), CultureInfo.InvariantCulture).Length.ToString(CultureInfo.InvariantCulture)
         End Function
     End Class
 

@@ -1,5 +1,14 @@
 CREATE TABLE MSYS_Client (Num_Client nvarchar(10), Civilite nvarchar(20), Nom nvarchar(40), Prenom nvarchar(40), Complement_Nom nvarchar(50), Complement_Voie nvarchar(50), Voie nvarchar(50), Localite nvarchar(50), CP nvarchar(6), Ville nvarchar(40), Pays nvarchar(40), Date_MAJ date, Tel_Dom nvarchar(20), Tel_Pro nvarchar(20), Tel_GSM nvarchar(20), Email_Administratif nvarchar(100));
-CREATE TABLE Affaire_Travaux (Num_Affaire_Travaux nvarchar(8), Num_Client nvarchar(10), Etat_Affaire nvarchar(50));
+CREATE TABLE Affaire_Travaux (Num_Affaire_Travaux nvarchar(8), Num_Client nvarchar(10), Etat_Affaire nvarchar(50), Num_Region nvarchar(2), Type_Travaux_Habitat nvarchar(50), RefOpe nvarchar(20));
 CREATE TABLE Chantier (Num_Affaire nvarchar(8), Num_Client nvarchar(10), Etat_Affaire nvarchar(50), Date_Sign_CH date);
-CREATE TABLE Affaire_Service (Num_Affaire_Service nvarchar(8), Num_Client nvarchar(10), Type_Travaux_Habitat nvarchar(50));
+CREATE TABLE Affaire_Service (Num_Affaire_Service nvarchar(8), Num_Client nvarchar(10), Type_Travaux_Habitat nvarchar(50), Num_Region nvarchar(2), RefOpe nvarchar(20), Date_Creation date);
 CREATE TABLE Facture_Client_Service (Num_Affaire nvarchar(8), Date_Facture date);
+CREATE TABLE Affaire_Mercatique (Num_Affaire nvarchar(8), Civilite_Client nvarchar(20), Nom_Client nvarchar(40), Prenom_Client nvarchar(40));
+CREATE TABLE Facture_Client_Travaux (Num_Affaire nvarchar(8), Date_Facture date, Libelle_Type_Facture nvarchar(50));
+CREATE TABLE Facture_Partenaire_Travaux (Num_Affaire nvarchar(8), Date_Creation date, Libelle_Type_Facture nvarchar(50));
+CREATE TABLE Facture_Partenaire_Service (Num_Affaire nvarchar(8));
+CREATE TABLE MSYS_Ref_semaine (Date date, année integer, Mois integer, Jour integer);
+CREATE TABLE MSYS_INTER_SAGE (Num_Client nvarchar(10));
+CREATE TABLE StructureCCH (Num_Structure nvarchar(20), Siren nvarchar(9), Siret nvarchar(14));
+CREATE TABLE StructureCCH_Administratif (Num_Structure nvarchar(20), Soumis_Declaration_Annuelle integer);
+CREATE TABLE Fournisseurs (Siren nvarchar(9), Siret nvarchar(14));

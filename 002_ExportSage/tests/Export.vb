@@ -1,0 +1,134 @@
+Imports System.IO
+Imports System.Linq
+Imports Mono.Data.Sqlite
+Imports Export_Sage
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The program's settings read from its shipped INI, its folders and the two Access stand-in
+''' files under a folder of the test's own.
+''' </summary>
+Public Class Export
+    Public ReadOnly Dossier As String = Path.Combine(Path.GetTempPath(), "sage_" & Guid.NewGuid().ToString("N")) & "/"
+
+    Public Sub New(ByVal Auto As String)
+        For Each Sous_Dossier As String In {"sage/source", "sage/destination", "sage/sauvegarde", "sage/eat", "access"}
+            Directory.CreateDirectory(Dossier & Sous_Dossier)
+        Next
+        Dim Base As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim Ini As String = Dossier & "Export_Sage.ini"
+        File.WriteAllText(Ini, File.ReadAllText(Path.Combine(Base, "Export_Sage.ini")).Replace("=run/", "=" & Dossier).Replace("Auto=1", "Auto=" & Auto))
+        Base_Access("BDD_Compta", File.ReadAllText(Path.Combine(Base, "BDD_Compta.sql")))
+        Base_Access("BDD_Pilotage", File.ReadAllText(Path.Combine(Base, "BDD_Pilotage.sql")))
+        File.WriteAllText(Dossier & "Export_Sage.log", "")
+        Parametres.Init_Param()
+        Parametres.Recup_Param_INI(Ini)
+    End Sub
+
+    Public Sub Base_Access(ByVal Nom As String, ByVal Sql As String)
+        Using Cn As New SqliteConnection("Data Source=" & Dossier & "access/" & Nom & ".mdb")
+            Cn.Open()
+            Using Cmd As New SqliteCommand(Sql, Cn)
+                Cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Public Function Pilotage(ByVal Sql As String) As Object
+        Using Cn As New SqliteConnection("Data Source=" & Dossier & "access/BDD_Pilotage.mdb")
+            Cn.Open()
+            Return New SqliteCommand(Sql, Cn).ExecuteScalar()
+        End Using
+    End Function
+End Class
+
+Public Class Export_Tests
+
+    <Fact>
+    Public Sub Main_complete_la_signaletique_fournisseur_supprime_la_source_et_envoie_le_log()
+        Dim E As New Export("0")
+        EXEC_LST_AFF = "N" : EXEC_PART_EAT = "N" : EXEC_CLI_EAT = "N"
+        File.WriteAllLines(E.Dossier & "sage/source/fochalbe.txt", {"F1%Dupont SA%111111111%x", "F2%Martin%222222222%y"})
+        File.WriteAllLines(E.Dossier & "sage/source/bechalbe.txt", {"B%b%111111111%" & String.Join("%", Enumerable.Repeat("", 20)) & "%dupont@x.fr"})
+        E.Base_Access("BDD_Pilotage", "INSERT INTO StructureCCH VALUES ('VMO1', '111111111', '11111111100011');" &
+                      "INSERT INTO StructureCCH_Administratif VALUES ('VMO1', 1);" &
+                      "INSERT INTO Fournisseurs VALUES ('222222222', '22222222200022'); INSERT INTO Fournisseurs VALUES ('222222222', '2222')")
+        Dim Mail_Log As String = Environment.GetEnvironmentVariable("MAIL_LOG")
+        Dim Avant As Long = New FileInfo(Mail_Log).Length
+
+        General.main()
+
+        Assert.Equal({"F1%Dupont SA%111111111%x%1%111 111 111 00011%dupont@x.fr", "F2%Martin%222222222%y%0%222 222 222 00022%"},
+                     File.ReadAllLines(E.Dossier & "sage/destination/fochalbe.txt"))
+        Assert.False(File.Exists(E.Dossier & "sage/source/fochalbe.txt"))
+        Assert.True(File.Exists(E.Dossier & "sage/sauvegarde/" & Format(Now, "yyyy-MM-dd") & "/fochalbe.txt"))
+        Threading.Thread.Sleep(500)
+        Using Sr As New StreamReader(New FileStream(Mail_Log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Sr.BaseStream.Position = Avant
+            Dim Mail As String = Sr.ReadToEnd()
+            Assert.Contains("Subject: Interfaces Sage", Mail)
+            Assert.Contains("Fichier Signaletique Fournisseur source supprim", Mail)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub La_liste_des_affaires_d_un_jour_ecrit_axe_et_client_et_retient_le_client_une_fois()
+        Dim E As New Export("1")
+        E.Base_Access("BDD_Pilotage", "INSERT INTO MSYS_Ref_semaine VALUES ('2026-12-10', 2026, 12, 10); INSERT INTO MSYS_Ref_semaine VALUES ('2026-12-11', 2026, 12, 11);" &
+                      "INSERT INTO Chantier (Num_Affaire, Date_Sign_CH) VALUES ('A1', '2026-12-10'); INSERT INTO Chantier (Num_Affaire, Date_Sign_CH) VALUES ('A9', '2026-12-11');" &
+                      "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A1', 'C1', '3', 'Rénovation', 'OP1');" &
+                      "INSERT INTO Affaire_Service (Num_Affaire_Service, Num_Client, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('S1', 'C1', '2', 'Bilan avant achat', 'OP2');" &
+                      "INSERT INTO Facture_Client_Service VALUES ('S1', '2026-12-10');" &
+                      "INSERT INTO Affaire_Mercatique VALUES ('A1', 'M.', 'Dupont', 'Jean'); INSERT INTO Affaire_Mercatique VALUES ('S1', 'M.', 'Dupont', 'Jean')")
+
+        Liste_Affaires.Recuperer_Liste_Affaires("2026-12-10")
+
+        Assert.Equal({"R2;BAA_;S1;OP2;C1;M.;Dupont;Jean", "R3;RENO;A1;OP1;C1;M.;Dupont;Jean"},
+                     File.ReadAllLines(Fichier_Liste_Affaires_Sortie).OrderBy(Function(L) L).ToArray())
+        Assert.Equal(1L, E.Pilotage("SELECT COUNT(*) FROM MSYS_INTER_SAGE WHERE Num_Client = 'C1'"))
+    End Sub
+
+    Private Shared Function Ligne_Eat(ByVal Siret As String, ByVal Piece As String, ByVal Type As String, ByVal Compte As String) As String
+        Return Siret & ";FAC-" & Piece & ";15/06/2025;;;;" & Piece & ";A1;" & Type & ";;;" & Compte & ";;;;;;;15/06/2025"
+    End Function
+
+    <Fact>
+    Public Sub Le_fichier_partenaire_EAT_recoit_comptes_et_types_de_TVA()
+        Dim E As New Export("1")
+        E.Base_Access("BDD_Compta", "INSERT INTO Compta_Affaire (Num_Affaire, Type_Affaire) VALUES ('A1', 'W');" &
+                      "INSERT INTO Compta_Facture_Partenaire (Num_Piece, Num_Affaire, Taux_TVA) VALUES ('P1', 'A1', '20');" &
+                      "INSERT INTO Compta_Facture_Partenaire (Num_Piece, Num_Affaire, Taux_TVA) VALUES ('P2', 'A1', '20');" &
+                      "INSERT INTO Compta_Fournisseur VALUES ('111111111', 0, 0); INSERT INTO Compta_Fournisseur VALUES ('222222222', 1, 0)")
+        File.WriteAllLines(Fichier_facPartenaireEat, {Ligne_Eat("11111111100011", "P1", "TTC", "401000"), Ligne_Eat("11111111100011", "P1", "TVA", "x"), Ligne_Eat("11111111100011", "P1", "HT", "x"),
+                                                      Ligne_Eat("22222222200022", "P2", "TVA", "x"), Ligne_Eat("22222222200022", "P2", "HT", "x")})
+
+        facPartenaireEat.Parcourir_Fichier_FacPartEat()
+
+        Dim Lignes As String() = File.ReadAllLines(Fichier_facPartenaireEat)
+        Assert.Equal(Ligne_Eat("11111111100011", "P1", "TTC", "401000"), Lignes(0))
+        ' A standard partner: 20 % account and type; a subcontractor after 2013: reverse charge.
+        Assert.Equal({"445620", "2", "604100", "2", "445621", "200", "604110", "200"},
+                     Lignes.Skip(1).SelectMany(Function(L) L.Split(";"c).Skip(11).Take(2)).ToArray())
+        Assert.False(File.Exists(Fichier_facPartenaireEat_Sortie))
+    End Sub
+
+    <Fact>
+    Public Sub Le_fichier_client_EAT_recoit_comptes_et_types_de_TVA()
+        Dim E As New Export("1")
+        E.Base_Access("BDD_Compta", "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F1', 'A1', 'W', 20, '0');" &
+                      "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F2', 'A1', 'W', 5.5, '1')")
+        File.WriteAllLines(Fichier_facClientEat, {Ligne_Eat("C1", "F1", "TTC", "411100"), Ligne_Eat("C1", "F1", "TVA", "x"), Ligne_Eat("C1", "F1", "HT", "x"),
+                                                  Ligne_Eat("C1", "F2", "TVA", "x"), Ligne_Eat("C1", "F2", "HT", "x")})
+
+        facClientEat.Parcourir_Fichier_FacCliEat()
+
+        Dim Lignes As String() = File.ReadAllLines(Fichier_facClientEat)
+        Assert.Equal(Ligne_Eat("C1", "F1", "TTC", "411100"), Lignes(0))
+        ' An invoice at 20 % on a works affair; a credit note at 5,5 %.
+        Assert.Equal({"445720", "2", "706100", "2", "445705", "5", "709100", "5"},
+                     Lignes.Skip(1).SelectMany(Function(L) L.Split(";"c).Skip(11).Take(2)).ToArray())
+        Assert.False(File.Exists(Fichier_facClientEat_Sortie))
+    End Sub
+
+End Class
