@@ -27,7 +27,7 @@ case "$1" in
     mkdir -p run/sage/source run/sage/destination run/sage/sauvegarde run/sage/eat
     touch run/Export_Sage.log
     demarrer_mail || exit 1
-    fenetre 002_ExportSage/src/bin/Debug/net48/Export_Sage.exe "$2"
+    fenetre 002_ExportSage/src/bin/Debug/net48/Export_Sage.exe ${2:+"$2"}
     sleep 1 ;;
   *) echo "usage: ./start.sh affaireannul|ihmetl|exporthebdosage|exportsage" >&2; exit 2 ;;
 esac
