@@ -1,0 +1,46 @@
+Imports System.IO
+Imports Mono.Data.Sqlite
+Imports Export_Sage_Date
+
+Public Class Axe2_Tests
+
+    Private ReadOnly Log As String
+
+    ''' <summary>
+    ''' The program's fixed paths C:\Bases\... land under a folder "C:" of the working folder: a
+    ''' folder of the test's own, holding BDD_Compta and the log.
+    ''' </summary>
+    Public Sub New()
+        Dim Dossier As String = Path.Combine(Path.GetTempPath(), "axe2_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(Dossier, "C:", "Bases", "Sage_SAV"))
+        Environment.CurrentDirectory = Dossier
+        Log = Path.Combine(Dossier, "C:", "Bases", "Sage_SAV", "Export_Sage_Date.log")
+        File.WriteAllText(Log, "")
+        Using Cn As New SqliteConnection("Data Source=" & Path.Combine(Dossier, "C:", "Bases", "BDD_Compta.mdb"))
+            Cn.Open()
+            Using Cmd As New SqliteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BDD_Compta.sql")) &
+                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A1', '3', 'Rénovation', 'OP1');" &
+                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A2', NULL, 'CMI', 'OP2')", Cn)
+                Cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Parametres.Init_Param()
+    End Sub
+
+    <Fact>
+    Public Sub Une_affaire_donne_region_type_chantier_et_RefOpe()
+        Assert.Equal("R3;RENO;A1;OP1", Fonctions.Recuperer_Axe2("A1"))
+    End Sub
+
+    <Fact>
+    Public Sub Une_affaire_sans_region_garde_le_premier_champ_vide_et_le_journalise()
+        Assert.Equal(";CMI_;A2;OP2", Fonctions.Recuperer_Axe2("A2"))
+        Assert.Contains("Région absente sur le chantier A2", File.ReadAllText(Log))
+    End Sub
+
+    <Fact>
+    Public Sub Un_chantier_inconnu_donne_une_ligne_vide()
+        Assert.Equal("", Fonctions.Recuperer_Axe2("X9"))
+    End Sub
+
+End Class
