@@ -6,7 +6,6 @@ Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 
 Public Enum ConnectModeEnum
-    adModeUnknown = 0
     adModeReadWrite = 3
 End Enum
 

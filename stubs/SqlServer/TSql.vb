@@ -247,7 +247,7 @@ Public Class Lot
                                     S = Regex.Replace(S, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table')", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\bCONVERT\s*\(\s*date\s*,", "date(", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\(\s*max\s*\)", "", RegexOptions.IgnoreCase)
-                                    S = Regex.Replace(S, "\bSYSDATE\b(?!\s*\()", "SYSDATE()", RegexOptions.IgnoreCase)
+                                    S = Regex.Replace(S, "\b(SYSDATE\b(?!\s*\()|SYSDATETIMEOFFSET\s*\(\s*\))", "GETDATE()", RegexOptions.IgnoreCase)
                                     Return S
                                 End Function)
         Sql = Chaines_Jointes(Sql)
@@ -410,19 +410,16 @@ End Class
 
 #Region "Fonctions"
 
-' The functions that the suite's SQL calls where SQLite has none: T-SQL's GETDATE,
-' SYSDATETIMEOFFSET, YEAR, LEN and Oracle's SYSDATE, CHR, two-argument CONCAT, TO_DATE.
+' The functions that the suite's SQL calls where SQLite has none: T-SQL's GETDATE (which
+' SYSDATETIMEOFFSET() and Oracle's SYSDATE become), YEAR, LEN and Oracle's CHR, two-argument
+' CONCAT, TO_DATE.
 Public Module Fonctions_Sql
 
     Public Sub Enregistrer()
-        For Each T As Type In {GetType(F_GETDATE), GetType(F_SYSDATETIMEOFFSET), GetType(F_SYSDATE), GetType(F_YEAR), GetType(F_LEN), GetType(F_CHR), GetType(F_CONCAT), GetType(F_TO_DATE)}
+        For Each T As Type In {GetType(F_GETDATE), GetType(F_YEAR), GetType(F_LEN), GetType(F_CHR), GetType(F_CONCAT), GetType(F_TO_DATE)}
             SqliteFunction.RegisterFunction(T)
         Next
     End Sub
-
-    Public Function Maintenant() As String
-        Return Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
-    End Function
 
 End Module
 
@@ -430,23 +427,7 @@ End Module
 Public Class F_GETDATE
     Inherits SqliteFunction
     Public Overrides Function Invoke(args As Object()) As Object
-        Return Maintenant()
-    End Function
-End Class
-
-<SqliteFunction(Name:="SYSDATETIMEOFFSET", Arguments:=0, FuncType:=FunctionType.Scalar)>
-Public Class F_SYSDATETIMEOFFSET
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(args As Object()) As Object
-        Return Maintenant()
-    End Function
-End Class
-
-<SqliteFunction(Name:="SYSDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-Public Class F_SYSDATE
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(args As Object()) As Object
-        Return Maintenant()
+        Return Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
     End Function
 End Class
 
