@@ -6,7 +6,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Configuration
 Imports Mono.Data.Sqlite
