@@ -28,7 +28,9 @@ public class LancerTests
         Executer("Pilotage", "DELETE FROM Affaire_Travaux; " +
             "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A001', 'Affaire annulée', 'Prix', NULL, '2025-03-01'); " +
             "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A002', 'Affaire annulée', 'Délai', NULL, '2026-01-10'); " +
-            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A003', 'Affaire signée', 'Aucun', NULL, '2026-01-10');");
+            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A003', 'Affaire signée', 'Aucun', NULL, '2026-01-10'); " +
+            // Created before 2014: not copied.
+            "INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Etat_Affaire, Motif_CCH_Non_Prise_VAT, Necessite_Etude_Faisabilite, Date_Creation) VALUES ('A004', 'Affaire annulée', 'Prix', NULL, '2013-06-01');");
         Executer("Extract_CH", "DELETE FROM Affaire_annulee_ADV2");
         string mailLog = Environment.GetEnvironmentVariable("MAIL_LOG");
         long mailAvant = new FileInfo(mailLog).Length;

@@ -44,7 +44,11 @@ Namespace Client
 
         Public Function ExecuteReader() As OracleDataReader
             Try
-                Return New OracleDataReader(New SqliteCommand(Sql, Cn.Sqlite).ExecuteReader())
+                Using Cmd As New SqliteCommand(Sql, Cn.Sqlite)
+                    Using R As SqliteDataReader = Cmd.ExecuteReader()
+                        Return New OracleDataReader(R)
+                    End Using
+                End Using
             Catch ex As SqliteException
                 Throw New OracleException(ex.Message)
             End Try
@@ -61,25 +65,36 @@ Namespace Client
         End Function
     End Class
 
+    ' The rows are read whole when the query runs, so that no SQLite statement stays open and the
+    ' files stay free for writers, as an Oracle reader never blocks a writer.
     Public Class OracleDataReader
-        Private ReadOnly R As SqliteDataReader
+        Private ReadOnly Noms As New List(Of String)
+        Private ReadOnly Lignes As New List(Of Object())
+        Private Position As Integer = -1
 
         Friend Sub New(ByVal Reader As SqliteDataReader)
-            R = Reader
+            For I As Integer = 0 To Reader.FieldCount - 1
+                Noms.Add(Reader.GetName(I))
+            Next
+            While Reader.Read()
+                Dim Ligne(Reader.FieldCount - 1) As Object
+                Reader.GetValues(Ligne)
+                Lignes.Add(Ligne)
+            End While
         End Sub
 
         Public Function Read() As Boolean
-            Return R.Read()
+            Position += 1
+            Return Position < Lignes.Count
         End Function
 
         Default Public ReadOnly Property Item(ByVal Name As String) As Object
             Get
-                Return R(Name)
+                Return Lignes(Position)(Noms.FindIndex(Function(N) String.Equals(N, Name, StringComparison.OrdinalIgnoreCase)))
             End Get
         End Property
 
         Public Sub Close()
-            R.Close()
         End Sub
     End Class
 

@@ -236,7 +236,8 @@ Public Class Session
 
 End Class
 
-' One result set, read whole before it is sent; column types come from the declared types.
+' One result set, read whole before it is sent; each column's type fits all its values, or is
+' its declared type when it has none.
 Public Class Resultat
 
     Public Noms As New List(Of String)
@@ -252,9 +253,7 @@ Public Class Resultat
             Dim Ligne(R.FieldCount - 1) As Object
             For I As Integer = 0 To R.FieldCount - 1
                 Ligne(I) = R.GetValue(I)
-                If Types(I) = "?"c AndAlso Not IsDBNull(Ligne(I)) Then
-                    Types(I) = If(TypeOf Ligne(I) Is Long, "i"c, If(TypeOf Ligne(I) Is Double, "f"c, If(TypeOf Ligne(I) Is DateTime, "d"c, "s"c)))
-                End If
+                If Not IsDBNull(Ligne(I)) Then Types(I) = Elargir(Types(I), Ligne(I))
             Next
             Lignes.Add(Ligne)
         End While
@@ -262,6 +261,15 @@ Public Class Resultat
             If Types(I) = "?"c Then Types(I) = "s"c
         Next
     End Sub
+
+    ' The narrowest type that holds both the column's type so far and the value: integers widen to
+    ' floats, anything else mixed to text.
+    Private Shared Function Elargir(T As Char, V As Object) As Char
+        Dim K As Char = If(TypeOf V Is Long, "i"c, If(TypeOf V Is Double, "f"c, If(TypeOf V Is DateTime, "d"c, "s"c)))
+        If T = "?"c OrElse T = K Then Return K
+        If "if".Contains(T) AndAlso "if".Contains(K) Then Return "f"c
+        Return "s"c
+    End Function
 
     Private Shared Function Type_Declare(T As String) As Char
         T = If(T, "").ToUpperInvariant()

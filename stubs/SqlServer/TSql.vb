@@ -1,7 +1,8 @@
 ' Part of the SQL Server stand-in: runs the T-SQL batches that the suite sends on SQLite.
 ' declare, set @v = <string expression>, set dateformat and EXEC (@v) are evaluated here; the other
-' statements are rewritten where T-SQL and SQLite differ (linked servers, SELECT INTO, UPDATE FROM,
-' TOP, CONVERT/CAST to date, string +), then run by SQLite.
+' statements are rewritten where T-SQL and SQLite differ (linked servers, Oracle outer joins, nested
+' joins, SELECT INTO, UPDATE FROM, TOP, CONVERT/CAST to date, day-first dates, string +), then run by
+' SQLite.
 Imports System.Configuration
 Imports System.Globalization
 Imports System.IO
@@ -239,17 +240,22 @@ Public Class Lot
 
     Private Function Traduire(Sql As String) As String
         ' OPENQUERY(L, 'q') runs q on L's schema files, attached under their schema names.
-        Sql = Regex.Replace(Sql, "OPENQUERY\s*\(\s*(\w+)\s*,\s*'((?:[^']|'')*)'\s*\)", Function(M) Serveur_Lie(M.Groups(1).Value, "") & "(" & M.Groups(2).Value.Replace("''", "'") & ")", RegexOptions.IgnoreCase)
+        Sql = Regex.Replace(Sql, "OPENQUERY\s*\(\s*(\w+)\s*,\s*'((?:[^']|'')*)'\s*\)", Function(M) Serveur_Lie(M.Groups(1).Value, "") & "(" & Jointures_Oracle(M.Groups(2).Value.Replace("''", "'")) & ")", RegexOptions.IgnoreCase)
         Sql = Hors_Chaines(Sql, Function(S)
                                     S = Regex.Replace(S, "\b(\w+)\.\.(\w+)\.", Function(M) Serveur_Lie(M.Groups(1).Value, M.Groups(2).Value) & M.Groups(2).Value & ".")
                                     S = Regex.Replace(S, "\b(\w+)\.dbo\.", AddressOf Nom_Base, RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\bdbo\.", "", RegexOptions.IgnoreCase)
-                                    S = Regex.Replace(S, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table')", RegexOptions.IgnoreCase)
+                                    ' Table names compare without regard to case, as under SQL Server's default collation.
+                                    S = Regex.Replace(S, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name COLLATE NOCASE AS TABLE_NAME FROM sqlite_master WHERE type = 'table')", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\bCONVERT\s*\(\s*date\s*,", "date(", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\(\s*max\s*\)", "", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\b(SYSDATE\b(?!\s*\()|SYSDATETIMEOFFSET\s*\(\s*\))", "GETDATE()", RegexOptions.IgnoreCase)
                                     Return S
                                 End Function)
+        ' A dd/mm/yyyy literal compared with a value is read day first, as under a French login.
+        Sql = Regex.Replace(Sql, "([=<>])\s*'(\d{2})/(\d{2})/(\d{4})'", "$1'$4-$3-$2'")
+        Sql = Regex.Replace(Sql, "'(\d{2})/(\d{2})/(\d{4})'(\s*[=<>])", "'$3-$2-$1'$4")
+        Sql = Jointures_Imbriquees(Sql)
         Sql = Chaines_Jointes(Sql)
         Sql = Cast_Date(Sql)
         Sql = Top(Sql)
@@ -375,6 +381,188 @@ Public Class Lot
             Where = "(" & Jointure.Groups("c").Value & ")" & If(Where = "", "", " AND (" & Where & ")")
         End If
         Return "UPDATE " & Premier.Groups("t").Value & If(Premier.Groups("a").Success, " AS " & Alias_, "") & " SET " & Sets & If(Autres.Trim() = "", "", " FROM " & Autres) & If(Where = "", "", " WHERE " & Where)
+    End Function
+
+    ' A token of the join rewrites: a word, a literal, a symbol, white space, or a group in parentheses
+    ' (Enfants); Avant and Apres hold the parentheses that a rewrite adds around it.
+    Private Class Noeud
+        Public Texte As String = ""
+        Public Enfants As List(Of Noeud)
+        Public Avant As String = ""
+        Public Apres As String = ""
+        Public ReadOnly Property Mot As String
+            Get
+                Return If(Enfants Is Nothing, Texte.Trim().ToUpperInvariant(), "")
+            End Get
+        End Property
+        Public Overrides Function ToString() As String
+            Return Avant & If(Enfants Is Nothing, Texte, "(" & String.Concat(Enfants) & ")") & Apres
+        End Function
+    End Class
+
+    Private Shared ReadOnly Jeton_Sql As New Regex("'(?:[^']|'')*'|\[[^\]]*\]|[\w#@$]+|\s+|.", RegexOptions.Singleline)
+
+    ' The tokens of the text, each parenthesised group as one node; Nothing when the parentheses do not pair.
+    Private Shared Function Arbre(Sql As String) As List(Of Noeud)
+        Dim Pile As New Stack(Of List(Of Noeud))
+        Pile.Push(New List(Of Noeud))
+        For Each M As Match In Jeton_Sql.Matches(Sql)
+            If M.Value = "(" Then
+                Pile.Push(New List(Of Noeud))
+            ElseIf M.Value = ")" Then
+                If Pile.Count = 1 Then Return Nothing
+                Dim Groupe As List(Of Noeud) = Pile.Pop()
+                Pile.Peek().Add(New Noeud With {.Enfants = Groupe})
+            Else
+                Pile.Peek().Add(New Noeud With {.Texte = M.Value})
+            End If
+        Next
+        Return If(Pile.Count = 1, Pile.Pop(), Nothing)
+    End Function
+
+    ' The nodes that are not white space.
+    Private Shared Function Significatifs(Noeuds As List(Of Noeud)) As List(Of Noeud)
+        Return Noeuds.Where(Function(N) N.Enfants IsNot Nothing OrElse N.Texte.Trim() <> "").ToList()
+    End Function
+
+    Private Shared ReadOnly Fins_Clause As String() = {"WHERE", "GROUP", "ORDER", "HAVING", "UNION", "EXCEPT", "INTERSECT", "LIMIT"}
+
+    ' Oracle's outer-join mark: SELECT .. FROM A, B WHERE A.x = B.y (+) AND w runs as
+    ' SELECT .. FROM A LEFT JOIN B ON A.x = B.y WHERE w, each marked table joined on its marked conditions.
+    Private Shared Function Jointures_Oracle(Requete As String) As String
+        If Not Regex.IsMatch(Requete, "\(\s*\+\s*\)") Then Return Requete
+        Dim Noeuds As List(Of Noeud) = Arbre(Requete)
+        If Noeuds Is Nothing Then Return Requete
+        Dim From As Integer = Noeuds.FindIndex(Function(N) N.Mot = "FROM")
+        Dim Where As Integer = Noeuds.FindIndex(Function(N) N.Mot = "WHERE")
+        If From < 0 OrElse Where < From Then Return Requete
+        Dim Fin As Integer = Noeuds.FindIndex(Where + 1, Function(N) Fins_Clause.Contains(N.Mot))
+        If Fin < 0 Then Fin = Noeuds.Count
+        ' The tables of FROM, split at the commas, and the conditions of WHERE, split at AND.
+        Dim Tables As New List(Of String) From {""}
+        For I As Integer = From + 1 To Where - 1
+            If Noeuds(I).Mot = "," Then Tables.Add("") Else Tables(Tables.Count - 1) &= Noeuds(I).ToString()
+        Next
+        Dim Conditions As New List(Of String) From {""}
+        For I As Integer = Where + 1 To Fin - 1
+            If Noeuds(I).Mot = "AND" Then Conditions.Add("") Else Conditions(Conditions.Count - 1) &= Noeuds(I).ToString()
+        Next
+        Dim Jointures As New SortedDictionary(Of Integer, List(Of String))
+        Dim Restantes As New List(Of String)
+        For Each C As String In Conditions
+            Dim Marque As Match = Regex.Match(C, "([\w\.]+)\.\w+\s*\(\s*\+\s*\)")
+            Dim T As Integer = If(Marque.Success, Tables.FindIndex(Function(X) Nomme(X, Marque.Groups(1).Value)), -1)
+            If T < 0 Then
+                Restantes.Add(C)
+            Else
+                If Not Jointures.ContainsKey(T) Then Jointures(T) = New List(Of String)
+                Jointures(T).Add(Regex.Replace(C, "\s*\(\s*\+\s*\)", ""))
+            End If
+        Next
+        Dim Sb As New StringBuilder(String.Concat(Noeuds.Take(From + 1)))
+        Sb.Append(String.Join(",", Enumerable.Range(0, Tables.Count).Where(Function(I) Not Jointures.ContainsKey(I)).Select(Function(I) Tables(I))))
+        For Each J As KeyValuePair(Of Integer, List(Of String)) In Jointures
+            Sb.Append(" LEFT JOIN " & Tables(J.Key).Trim() & " ON " & String.Join(" AND ", J.Value.Select(Function(C) C.Trim())))
+        Next
+        If Restantes.Count > 0 Then Sb.Append(" WHERE " & String.Join(" AND ", Restantes.Select(Function(C) C.Trim())))
+        Return Sb.Append(" ").Append(String.Concat(Noeuds.Skip(Fin))).ToString()
+    End Function
+
+    ' Whether a FROM item (name [[AS] alias]) is the table that a column's qualifier names.
+    Private Shared Function Nomme(Table As String, Qualifiant As String) As Boolean
+        Dim Mots As String() = Regex.Split(Table.Trim(), "\s+(?:AS\s+)?", RegexOptions.IgnoreCase)
+        If Mots.Length > 1 Then Return String.Equals(Mots(Mots.Length - 1), Qualifiant, StringComparison.OrdinalIgnoreCase)
+        Return String.Equals(Mots(0), Qualifiant, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(Mots(0).Substring(Mots(0).LastIndexOf("."c) + 1), Qualifiant, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ' Joins nested without parentheses, A LEFT JOIN B LEFT JOIN C ON c1 ON c2 (each ON closes the
+    ' nearest open JOIN), get the parentheses that SQLite needs: A LEFT JOIN (B LEFT JOIN C ON c1) ON c2.
+    Private Shared Function Jointures_Imbriquees(Sql As String) As String
+        If Not Regex.IsMatch(Sql, "\bJOIN\b", RegexOptions.IgnoreCase) Then Return Sql
+        Dim Noeuds As List(Of Noeud) = Arbre(Sql)
+        If Noeuds Is Nothing Then Return Sql
+        Imbriquer(Noeuds)
+        Return String.Concat(Noeuds)
+    End Function
+
+    ' Rewrites each FROM clause of the nodes, and a group that is a join without SELECT, groups first.
+    Private Shared Sub Imbriquer(Noeuds As List(Of Noeud))
+        For Each N As Noeud In Noeuds
+            If N.Enfants IsNot Nothing Then Imbriquer(N.Enfants)
+        Next
+        Dim S As List(Of Noeud) = Significatifs(Noeuds)
+        If S.Count = 0 Then Return
+        If S(0).Mot <> "SELECT" AndAlso Not S.Any(Function(N) N.Mot = "FROM") Then
+            Clause(S)
+            Return
+        End If
+        For I As Integer = 0 To S.Count - 1
+            If S(I).Mot = "FROM" Then
+                Dim Fin As Integer = S.FindIndex(I + 1, Function(N) Fins_Clause.Contains(N.Mot) OrElse N.Mot = "FROM")
+                Clause(S.GetRange(I + 1, If(Fin < 0, S.Count, Fin) - I - 1))
+            End If
+        Next
+    End Sub
+
+    ' One segment of a FROM clause: T a table or group, J a join keyword, O an ON and its condition, "," a comma.
+    Private Class Segment
+        Public Genre As String
+        Public Premier As Noeud
+        Public Dernier As Noeud
+    End Class
+
+    Private Shared ReadOnly Mots_Jointure As String() = {"LEFT", "RIGHT", "FULL", "INNER", "OUTER", "JOIN"}
+
+    Private Shared Sub Clause(S As List(Of Noeud))
+        Dim Segments As New List(Of Segment)
+        For I As Integer = 0 To S.Count - 1
+            Dim Dernier As Segment = Segments.LastOrDefault()
+            Dim Genre As String
+            If S(I).Mot = "," OrElse S(I).Mot = "ON" Then
+                Genre = If(S(I).Mot = "ON", "O", ",")
+            ElseIf Mots_Jointure.Contains(S(I).Mot) AndAlso S.Skip(I).TakeWhile(Function(N) Mots_Jointure.Contains(N.Mot)).Any(Function(N) N.Mot = "JOIN") Then
+                ' LEFT OUTER JOIN is one keyword.
+                If Dernier IsNot Nothing AndAlso Dernier.Genre = "J" AndAlso Dernier.Dernier.Mot <> "JOIN" Then Dernier.Dernier = S(I) : Continue For
+                Genre = "J"
+            ElseIf Dernier IsNot Nothing AndAlso (Dernier.Genre = "T" OrElse Dernier.Genre = "O") Then
+                ' A table's alias, or the rest of a condition.
+                Dernier.Dernier = S(I)
+                Continue For
+            Else
+                Genre = "T"
+            End If
+            Segments.Add(New Segment With {.Genre = Genre, .Premier = S(I), .Dernier = S(I)})
+        Next
+        Dim P As Integer = 0
+        Dim Ajouts As New List(Of Segment)
+        Do
+            If Not Operande(Segments, P, False, Ajouts) Then Return
+            If P >= Segments.Count Then Exit Do
+            If Segments(P).Genre <> "," Then Return
+            P += 1
+        Loop
+        For Each A As Segment In Ajouts
+            A.Premier.Avant &= "("
+            A.Dernier.Apres &= ")"
+        Next
+    End Sub
+
+    ' A table followed by its joins; a right-hand table that has joins of its own is put in parentheses.
+    Private Shared Function Operande(Segments As List(Of Segment), ByRef P As Integer, Imbrique As Boolean, Ajouts As List(Of Segment)) As Boolean
+        If P >= Segments.Count OrElse Segments(P).Genre <> "T" Then Return False
+        Dim Groupe As New Segment With {.Premier = Segments(P).Premier, .Dernier = Segments(P).Dernier}
+        P += 1
+        Dim Jointe As Boolean = False
+        While P < Segments.Count AndAlso Segments(P).Genre = "J"
+            P += 1
+            If Not Operande(Segments, P, True, Ajouts) Then Return False
+            If P >= Segments.Count OrElse Segments(P).Genre <> "O" Then Return False
+            Groupe.Dernier = Segments(P).Dernier
+            P += 1
+            Jointe = True
+        End While
+        If Imbrique AndAlso Jointe Then Ajouts.Add(Groupe)
+        Return True
     End Function
 
     ' Attaches the schema files of a linked server (one schema, or all when Schema is "").

@@ -1,3 +1,4 @@
+-- Stand-in for the Oracle schema HABOFF (stubs/Oracle.DataAccess): the tables and columns that the engine reads, as run/oracle/HABOFF.db.
 CREATE TABLE HABCODPOSTAUX (NUMCODPOSTAUX, SECTEUR_ID integer);
 CREATE TABLE HABCOMPETENCEMOACH (MOACHSC, SECTEUR_ID integer, COMPETENCEMOACH_ID integer);
 CREATE TABLE HABREGION (NUMREGION, REGION_ID integer);
