@@ -71,6 +71,12 @@ Partial Public Class MainApp
                             ' rows of one structure are adjacent, and a change of NumStructure
                             ' ends the group.
                             Init._CON_SQLSERVER_2_.Reader.MoveNext()
+                            ' At the end of the result, the lookahead cursor is put back
+                            ' on the last row so that its Fields are read from a row
+                            ' rather than past the end.
+                            If Init._CON_SQLSERVER_2_.Reader.EOF Then
+                                Init._CON_SQLSERVER_2_.Reader.MoveLast()
+                            End If
 
                             If IsDBNull(Init._CON_SQLSERVER_2_.Reader.Fields("libelle").Value) Then
                                 Statut = ""
@@ -79,12 +85,6 @@ Partial Public Class MainApp
                                 If IsDBNull(Init._CON_SQLSERVER_2_.Reader.Fields("Signataire").Value) Then
                                     Signataire = ""
                                 Else
-                                    ' At the end of the result, the lookahead cursor is put back
-                                    ' on the last row so that its Fields are read from a row
-                                    ' rather than past the end.
-                                    If Init._CON_SQLSERVER_2_.Reader.EOF Then
-                                        Init._CON_SQLSERVER_2_.Reader.MoveLast()
-                                    End If
                                     ' The next row belongs to another structure, so this row
                                     ' stands alone and its own libelle and Signataire are written
                                     ' as they are. Setting BOOL_GROUPAGE skips the merge loop.

@@ -55,4 +55,21 @@ Public Class Chargements_Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Le_statut_d_une_structure_vient_de_ses_moach_jusqu_a_la_derniere_ligne()
+        Dim M As New Moteur()
+        M.Sources_A_Jour()
+        ' Sorted by structure, descending: MOE2's two rows, then MOE1 alone on the last row.
+        M.Oracle("HABFOU", "INSERT INTO HABSTRUCTURECCH (STRUCTURE_ID, NUMSTRUCTURE) VALUES (1, 'MOE1'); INSERT INTO HABSTRUCTURECCH (STRUCTURE_ID, NUMSTRUCTURE) VALUES (2, 'MOE2');" &
+                 "INSERT INTO HABSTATUT VALUES ('Actif', 1); INSERT INTO HABSTATUT VALUES ('Radié', 2); INSERT INTO HABSTATUT VALUES ('Radiation en cours', 4);" &
+                 "INSERT INTO HABMOACH (MOACH_ID, STRUCTURE_ID, STATUT_ID, SIGNATAIRE) VALUES (11, 1, 1, 0);" &
+                 "INSERT INTO HABMOACH (MOACH_ID, STRUCTURE_ID, STATUT_ID, SIGNATAIRE) VALUES (21, 2, 4, 0); INSERT INTO HABMOACH (MOACH_ID, STRUCTURE_ID, STATUT_ID, SIGNATAIRE) VALUES (22, 2, 2, 1)")
+
+        M.Lancer(5)
+
+        Assert.Contains("Main_StructureCCH : True", M.Travaux)
+        Assert.Equal({"MOE1;Actif;0", "MOE2;Radiation en cours;1"}, Moteur.Entrepot("SELECT Num_Structure + ';' + Statut + ';' + CAST(Moach_Signataire AS varchar) FROM StructureCCH ORDER BY Num_Structure").ToArray())
+        Assert.DoesNotContain("MOACH_TO_MOE", File.ReadAllText(Path.Combine(M.Dossier, "etl.log")))
+    End Sub
+
 End Class

@@ -26,10 +26,11 @@ Module Fonctions
 
                 'On supprime une ligne
                 While (Len(Texte) + Len(Ch)) * 8 > _MAX_SIZE_LOG_
-                    ' Drops text up to the next CR after position 1, so the kept text starts with
-                    ' that CR. Each pass needs such a CR; otherwise InStr returns 0, Mid rejects a
-                    ' start of 0 and the Catch shows the message.
-                    Ch = Mid(Ch, InStr(2, Ch, ControlChars.Cr))
+                    ' Drops text up to the next LF after position 1, which ends a line on both
+                    ' systems, so the kept text starts with that LF. Each pass needs such a LF;
+                    ' otherwise InStr returns 0, Mid rejects a start of 0 and the Catch shows the
+                    ' message.
+                    Ch = Mid(Ch, InStr(2, Ch, ControlChars.Lf))
                 End While
 
                 Sr.Close()

@@ -117,18 +117,36 @@ Public Class Export_Tests
     Public Sub Le_fichier_client_EAT_recoit_comptes_et_types_de_TVA()
         Dim E As New Export("1")
         E.Base_Access("BDD_Compta", "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F1', 'A1', 'W', 20, '0');" &
-                      "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F2', 'A1', 'W', 5.5, '1')")
+                      "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F2', 'A1', 'W', 5.5, '1');" &
+                      "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('F3', 'A1', 'P', 19.6, '0')")
         File.WriteAllLines(Fichier_facClientEat, {Ligne_Eat("C1", "F1", "TTC", "411100"), Ligne_Eat("C1", "F1", "TVA", "x"), Ligne_Eat("C1", "F1", "HT", "x"),
-                                                  Ligne_Eat("C1", "F2", "TVA", "x"), Ligne_Eat("C1", "F2", "HT", "x")})
+                                                  Ligne_Eat("C1", "F2", "TVA", "x"), Ligne_Eat("C1", "F2", "HT", "x"),
+                                                  Ligne_Eat("C1", "F3", "TVA", "x"), Ligne_Eat("C1", "F3", "HT", "x")})
 
         facClientEat.Parcourir_Fichier_FacCliEat()
 
         Dim Lignes As String() = File.ReadAllLines(Fichier_facClientEat)
         Assert.Equal(Ligne_Eat("C1", "F1", "TTC", "411100"), Lignes(0))
-        ' An invoice at 20 % on a works affair; a credit note at 5,5 %.
-        Assert.Equal({"445720", "2", "706100", "2", "445705", "5", "709100", "5"},
+        ' An invoice at 20 % on a works affair; a credit note at 5,5 %; an invoice for damages at 19,6 %.
+        Assert.Equal({"445720", "2", "706100", "2", "445705", "5", "709100", "5", "445719", "3", "706400", "3"},
                      Lignes.Skip(1).SelectMany(Function(L) L.Split(";"c).Skip(11).Take(2)).ToArray())
         Assert.False(File.Exists(Fichier_facClientEat_Sortie))
+    End Sub
+
+    <Fact>
+    Public Sub Un_log_trop_long_garde_ses_dernieres_lignes_entieres_et_recoit_la_nouvelle()
+        Dim E As New Export("1")
+        Dim Lignes As String() = Enumerable.Range(1, 50).Select(Function(I) "ligne " & I.ToString("00") & " : message").ToArray()
+        File.WriteAllLines(E.Dossier & "Export_Sage.log", Lignes)
+        _MAX_SIZE_LOG_ = "800"
+
+        Afficher_Erreur("nouvelle")
+
+        Dim Log As String() = File.ReadAllLines(E.Dossier & "Export_Sage.log").Where(Function(L) L <> "").ToArray()
+        Assert.EndsWith(" : nouvelle", Log.Last())
+        Dim Gardees As String() = Log.Take(Log.Length - 1).ToArray()
+        Assert.NotEmpty(Gardees)
+        Assert.Equal(Lignes.Skip(Lignes.Length - Gardees.Length), Gardees)
     End Sub
 
 End Class

@@ -20,9 +20,9 @@ Module Fonctions
                 ' Keeps dropping the oldest line until (message + log length) times 8 is at most
                 ' 1048576, which is about 131072 characters in all.
                 While (Len(Texte) + Len(Donnees_Log)) * 8 > 1048576
-                    ' Searching from position 2 skips a leading CR, so each pass cuts one line and
-                    ' the kept text starts at the next CR.
-                    Donnees_Log = Microsoft.VisualBasic.Mid(Donnees_Log, InStr(2, Donnees_Log, vbCr))
+                    ' Searching from position 2 skips a leading LF, so each pass cuts one line and
+                    ' the kept text starts at the next LF, which ends a line on both systems.
+                    Donnees_Log = Microsoft.VisualBasic.Mid(Donnees_Log, InStr(2, Donnees_Log, vbLf))
                 End While
                 ' The reader must be closed before the file can be deleted and recreated.
                 Fichier.Close()

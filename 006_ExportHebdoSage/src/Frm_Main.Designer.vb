@@ -87,6 +87,7 @@ Partial Class Frm_Main
         Me.lbl_int_client_ok.Size = New System.Drawing.Size(0, 24)
         Me.lbl_int_client_ok.TabIndex = 3
         Me.lbl_int_client_ok.Text = "Terminé"
+        Me.lbl_int_client_ok.Visible = False
         '
         'Label4
         '
