@@ -68,14 +68,11 @@ Public Class Fields
         Rs = R
     End Sub
 
-    Default Public ReadOnly Property Item(ByVal Index As Object) As Field
+    Default Public ReadOnly Property Item(ByVal Name As String) As Field
         Get
-            If TypeOf Index Is String Then
-                Dim I As Integer = Rs.Noms.FindIndex(Function(N) String.Equals(N, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If I < 0 Then Throw New IndexOutOfRangeException("Item cannot be found in the collection: " & CStr(Index))
-                Return New Field(Rs, I)
-            End If
-            Return New Field(Rs, CInt(Index))
+            Dim I As Integer = Rs.Noms.FindIndex(Function(N) String.Equals(N, Name, StringComparison.OrdinalIgnoreCase))
+            If I < 0 Then Throw New IndexOutOfRangeException("Item cannot be found in the collection: " & Name)
+            Return New Field(Rs, I)
         End Get
     End Property
 End Class

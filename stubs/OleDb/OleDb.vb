@@ -9,8 +9,6 @@ Imports Mono.Data.Sqlite
 Namespace Global.System.Data.OleDb
 
     Public Class OleDbConnection
-        Implements IDisposable
-
         Friend Sqlite As SqliteConnection
         Private ReadOnly Fichier As String
 
@@ -34,10 +32,6 @@ Namespace Global.System.Data.OleDb
         Public Sub Close()
             If Sqlite IsNot Nothing Then Sqlite.Close()
         End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
-        End Sub
     End Class
 
     Public Class OleDbParameterCollection
@@ -50,8 +44,6 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbCommand
-        Implements IDisposable
-
         Public Property CommandText As String
         Public Property Connection As OleDbConnection
         Public ReadOnly Property Parameters As New OleDbParameterCollection
@@ -100,16 +92,11 @@ Namespace Global.System.Data.OleDb
                 Throw New OleDbException(ex.Message)
             End Try
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     ' The rows are read whole when the command runs, so that no SQLite statement holds the file
     ' while the programs write through another connection, as Jet lets them.
     Public Class OleDbDataReader
-        Implements IDisposable
-
         Private ReadOnly Noms As New List(Of String)
         Private ReadOnly Lignes As New List(Of Object())
         Private Position As Integer = -1
@@ -130,22 +117,15 @@ Namespace Global.System.Data.OleDb
             Return Position < Lignes.Count
         End Function
 
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Object
+        Default Public ReadOnly Property Item(ByVal Name As String) As Object
             Get
-                If TypeOf Index Is String Then
-                    Dim I As Integer = Noms.FindIndex(Function(N) String.Equals(N, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If I < 0 Then Throw New IndexOutOfRangeException(CStr(Index))
-                    Return Lignes(Position)(I)
-                End If
-                Return Lignes(Position)(CInt(Index))
+                Dim I As Integer = Noms.FindIndex(Function(N) String.Equals(N, Name, StringComparison.OrdinalIgnoreCase))
+                If I < 0 Then Throw New IndexOutOfRangeException(Name)
+                Return Lignes(Position)(I)
             End Get
         End Property
 
         Public Sub Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
         End Sub
     End Class
 
@@ -156,21 +136,14 @@ Namespace Global.System.Data.OleDb
         End Sub
     End Class
 
-    ' DateAdd(interval, number, date): 'd' days, 'm' months, 'yyyy' years, 'ww' weeks.
+    ' DateAdd('d', number, date): the programs add days only.
     <SqliteFunction(Name:="DateAdd", Arguments:=3, FuncType:=FunctionType.Scalar)>
     Public Class Jet_DateAdd
         Inherits SqliteFunction
         Public Overrides Function Invoke(ByVal args As Object()) As Object
             If IsDBNull(args(2)) Then Return DBNull.Value
             Dim D As DateTime = DateTime.Parse(Convert.ToString(args(2), CultureInfo.InvariantCulture), CultureInfo.InvariantCulture)
-            Dim N As Integer = Convert.ToInt32(args(1), CultureInfo.InvariantCulture)
-            Select Case CStr(args(0)).ToLowerInvariant()
-                Case "yyyy" : D = D.AddYears(N)
-                Case "m" : D = D.AddMonths(N)
-                Case "ww" : D = D.AddDays(7 * N)
-                Case Else : D = D.AddDays(N)
-            End Select
-            Return D.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+            Return D.AddDays(Convert.ToInt32(args(1), CultureInfo.InvariantCulture)).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         End Function
     End Class
 

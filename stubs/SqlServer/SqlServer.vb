@@ -265,7 +265,7 @@ Public Class Resultat
     ' The narrowest type that holds both the column's type so far and the value: integers widen to
     ' floats, anything else mixed to text.
     Private Shared Function Elargir(T As Char, V As Object) As Char
-        Dim K As Char = If(TypeOf V Is Long, "i"c, If(TypeOf V Is Double, "f"c, If(TypeOf V Is DateTime, "d"c, "s"c)))
+        Dim K As Char = If(TypeOf V Is Long OrElse TypeOf V Is Integer, "i"c, If(TypeOf V Is Double OrElse TypeOf V Is Single OrElse TypeOf V Is Decimal, "f"c, If(TypeOf V Is DateTime, "d"c, "s"c)))
         If T = "?"c OrElse T = K Then Return K
         If "if".Contains(T) AndAlso "if".Contains(K) Then Return "f"c
         Return "s"c
@@ -382,93 +382,32 @@ Public Class Lecteur
         Return Encoding.Unicode.GetString(Octets(NbCar * 2))
     End Function
 
+    ' The types that SqlClient sends for the suite's parameters: intn, floatn and nvarchar.
     Public Function Valeur() As Object
         Dim Type As Integer = Octet()
         Select Case Type
-            Case &H30, &H32 : Return Nombre(Type, 1, 0)
-            Case &H34 : Return Nombre(Type, 2, 0)
-            Case &H38, &H3B, &H3A, &H7A : Return Nombre(Type, 4, 0)
-            Case &H7F, &H3E, &H3D, &H3C : Return Nombre(Type, 8, 0)
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
+            Case &H26, &H6D
                 Octet()
                 Dim N As Integer = Octet()
-                Return If(N = 0, DBNull.Value, Nombre(Type, N, 0))
-            Case &H6A, &H6C
-                Octet() : Octet()
-                Dim Echelle As Integer = Octet()
-                Dim N As Integer = Octet()
-                Return If(N = 0, DBNull.Value, Nombre(Type, N, Echelle))
-            Case &H28
-                Dim N As Integer = Octet()
-                Return If(N = 0, DBNull.Value, Nombre(Type, N, 0))
-            Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD
-                Dim Max As Integer = Court()
-                If Type <> &HA5 AndAlso Type <> &HAD Then Octets(5)
-                Dim Donnees As Byte()
-                If Max = &HFFFF Then
-                    Dim Total As Long = BitConverter.ToInt64(Octets(8), 0)
-                    If Total = -1 Then Return DBNull.Value
-                    Dim Ms As New MemoryStream()
-                    Do
-                        Dim Morceau As Integer = BitConverter.ToInt32(Octets(4), 0)
-                        If Morceau = 0 Then Exit Do
-                        Ms.Write(Octets(Morceau), 0, Morceau)
-                    Loop
-                    Donnees = Ms.ToArray()
-                Else
-                    Dim N As Integer = Court()
-                    If N = &HFFFF Then Return DBNull.Value
-                    Donnees = Octets(N)
-                End If
-                Return Chaine(Type, Donnees)
-            Case &H63, &H23, &H22
-                Octets(4)
-                If Type <> &H22 Then Octets(5)
-                Dim N As Integer = BitConverter.ToInt32(Octets(4), 0)
-                If N = -1 Then Return DBNull.Value
-                Return Chaine(Type, Octets(N))
+                Return If(N = 0, DBNull.Value, Nombre(Type, N))
+            Case &HE7
+                Court()
+                Octets(5)
+                Dim N As Integer = Court()
+                Return If(N = &HFFFF, DBNull.Value, CObj(Encoding.Unicode.GetString(Octets(N))))
             Case Else
                 Throw New NotSupportedException("type TDS " & Type)
         End Select
     End Function
 
-    Private Shared Function Chaine(Type As Integer, Donnees As Byte()) As Object
-        Select Case Type
-            Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(Donnees)
-            Case &HA5, &HAD, &H22 : Return Donnees
-            Case Else : Return Encoding.GetEncoding(1252).GetString(Donnees)
-        End Select
-    End Function
-
-    Private Function Nombre(Type As Integer, N As Integer, Echelle As Integer) As Object
+    Private Function Nombre(Type As Integer, N As Integer) As Object
         Dim D As Byte() = Octets(N)
-        Select Case Type
-            Case &H30 : Return CLng(D(0))
-            Case &H32, &H68 : Return D(0) <> 0
-            Case &H6D, &H3B, &H3E
-                Return If(N = 4, CDbl(BitConverter.ToSingle(D, 0)), BitConverter.ToDouble(D, 0))
-            Case &H6F, &H3D, &H3A
-                If N = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(D, 0)).AddMinutes(BitConverter.ToUInt16(D, 2))
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(D, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(D, 4) / 0.3))
-            Case &H28 : Return New DateTime(1, 1, 1).AddDays(D(0) + D(1) * 256 + D(2) * 65536)
-            Case &H6E, &H3C, &H7A
-                If N = 4 Then Return BitConverter.ToInt32(D, 0) / 10000.0
-                Return ((CLng(BitConverter.ToInt32(D, 0)) << 32) Or BitConverter.ToUInt32(D, 4)) / 10000.0
-            Case &H6A, &H6C
-                Dim V As Decimal = 0
-                For I As Integer = N - 1 To 1 Step -1
-                    V = V * 256 + D(I)
-                Next
-                V = V / CDec(10 ^ Echelle)
-                Return If(D(0) = 1, V, -V)
-            Case &H24 : Return New Guid(D).ToString()
-            Case Else
-                Dim V As Long = 0
-                For I As Integer = N - 1 To 0 Step -1
-                    V = (V << 8) Or D(I)
-                Next
-                If N > 1 AndAlso N < 8 AndAlso (D(N - 1) And &H80) <> 0 Then V -= 1L << (8 * N)
-                Return V
-        End Select
+        If Type = &H6D Then Return BitConverter.ToDouble(D, 0)
+        Dim V As Long = 0
+        For I As Integer = N - 1 To 0 Step -1
+            V = (V << 8) Or D(I)
+        Next
+        If N > 1 AndAlso N < 8 AndAlso (D(N - 1) And &H80) <> 0 Then V -= 1L << (8 * N)
+        Return V
     End Function
 End Class

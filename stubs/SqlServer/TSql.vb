@@ -65,7 +65,7 @@ Public Class Lot
         While Not L.Fin()
             Dim Mot As String = L.Voir().ToUpperInvariant()
             Dim Suivant As String = L.Voir(1)
-            Dim Controle As Boolean = Mot = "DECLARE" OrElse (Mot = "SET" AndAlso (Suivant.StartsWith("@") OrElse Suivant.ToUpperInvariant() = "DATEFORMAT")) OrElse ((Mot = "EXEC" OrElse Mot = "EXECUTE") AndAlso Suivant = "(")
+            Dim Controle As Boolean = Mot = "DECLARE" OrElse (Mot = "SET" AndAlso (Suivant.StartsWith("@") OrElse Suivant.ToUpperInvariant() = "DATEFORMAT")) OrElse (Mot = "EXEC" AndAlso Suivant = "(")
             If Not Controle Then
                 If Debut < 0 Then Debut = L.Jetons(L.Pos).Index
                 L.Pos += 1
@@ -134,7 +134,7 @@ Public Class Lot
                 Dim Remplace As String = Expression(L, Vars)
                 L.Attendre(")")
                 Return If(Cherche = "", Source, Source.Replace(Cherche, Remplace))
-            Case "CHAR", "NCHAR"
+            Case "CHAR"
                 L.Attendre("(")
                 Dim Code As Integer = CInt(L.Lire())
                 L.Attendre(")")
@@ -220,12 +220,6 @@ Public Class Lot
         If TypeOf V Is String Then
             Dim M As Match = Regex.Match(CStr(V), "^(\d{2})/(\d{2})/(\d{4})$")
             If M.Success Then Return M.Groups(3).Value & "-" & M.Groups(2).Value & "-" & M.Groups(1).Value
-        ElseIf TypeOf V Is DateTime Then
-            Return Texte_Date(CDate(V))
-        ElseIf TypeOf V Is Boolean Then
-            Return If(CBool(V), 1, 0)
-        ElseIf TypeOf V Is Decimal Then
-            Return CDbl(V)
         End If
         Return V
     End Function
@@ -244,11 +238,9 @@ Public Class Lot
         Sql = Hors_Chaines(Sql, Function(S)
                                     S = Regex.Replace(S, "\b(\w+)\.\.(\w+)\.", Function(M) Serveur_Lie(M.Groups(1).Value, M.Groups(2).Value) & M.Groups(2).Value & ".")
                                     S = Regex.Replace(S, "\b(\w+)\.dbo\.", AddressOf Nom_Base, RegexOptions.IgnoreCase)
-                                    S = Regex.Replace(S, "\bdbo\.", "", RegexOptions.IgnoreCase)
                                     ' Table names compare without regard to case, as under SQL Server's default collation.
                                     S = Regex.Replace(S, "\bINFORMATION_SCHEMA\.TABLES\b", "(SELECT name COLLATE NOCASE AS TABLE_NAME FROM sqlite_master WHERE type = 'table')", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\bCONVERT\s*\(\s*date\s*,", "date(", RegexOptions.IgnoreCase)
-                                    S = Regex.Replace(S, "\(\s*max\s*\)", "", RegexOptions.IgnoreCase)
                                     S = Regex.Replace(S, "\b(SYSDATE\b(?!\s*\()|SYSDATETIMEOFFSET\s*\(\s*\))", "GETDATE()", RegexOptions.IgnoreCase)
                                     Return S
                                 End Function)
@@ -329,20 +321,11 @@ Public Class Lot
         Return Sql
     End Function
 
-    ' SELECT TOP n ... is SELECT ... LIMIT n; UPDATE TOP (n) T SET ... WHERE c updates n rows of c.
+    ' UPDATE TOP (n) T SET ... WHERE c updates n rows of c.
     Private Shared Function Top(Sql As String) As String
         Dim U As Match = Regex.Match(Sql, "^\s*UPDATE\s+TOP\s*\(\s*(\d+)\s*\)\s+([\w\.]+)\s+SET\s+(.*?)\s+WHERE\s+(.*)$", Opt)
-        If U.Success Then
-            Return "UPDATE " & U.Groups(2).Value & " SET " & U.Groups(3).Value & " WHERE rowid IN (SELECT rowid FROM " & U.Groups(2).Value & " WHERE " & U.Groups(4).Value & " LIMIT " & U.Groups(1).Value & ")"
-        End If
-        Dim M As Match = Regex.Match(Sql, "\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?\s+", RegexOptions.IgnoreCase)
-        While M.Success
-            Dim Fin As Integer = Fermeture(Sql, M.Index + M.Length)
-            Sql = Sql.Substring(0, Fin) & " LIMIT " & M.Groups(1).Value & Sql.Substring(Fin)
-            Sql = Sql.Substring(0, M.Index) & "SELECT " & Sql.Substring(M.Index + M.Length)
-            M = Regex.Match(Sql, "\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?\s+", RegexOptions.IgnoreCase)
-        End While
-        Return Sql
+        If Not U.Success Then Return Sql
+        Return "UPDATE " & U.Groups(2).Value & " SET " & U.Groups(3).Value & " WHERE rowid IN (SELECT rowid FROM " & U.Groups(2).Value & " WHERE " & U.Groups(4).Value & " LIMIT " & U.Groups(1).Value & ")"
     End Function
 
     ' UPDATE X SET X.a = ... FROM X [AS] x {, Y | INNER JOIN Y ON c} [WHERE w]: SQLite names the
@@ -599,12 +582,12 @@ End Class
 #Region "Fonctions"
 
 ' The functions that the suite's SQL calls where SQLite has none: T-SQL's GETDATE (which
-' SYSDATETIMEOFFSET() and Oracle's SYSDATE become), YEAR, LEN and Oracle's CHR, two-argument
-' CONCAT, TO_DATE.
+' SYSDATETIMEOFFSET() and Oracle's SYSDATE become), YEAR and Oracle's CHR, two-argument CONCAT,
+' TO_DATE.
 Public Module Fonctions_Sql
 
     Public Sub Enregistrer()
-        For Each T As Type In {GetType(F_GETDATE), GetType(F_YEAR), GetType(F_LEN), GetType(F_CHR), GetType(F_CONCAT), GetType(F_TO_DATE)}
+        For Each T As Type In {GetType(F_GETDATE), GetType(F_YEAR), GetType(F_CHR), GetType(F_CONCAT), GetType(F_TO_DATE)}
             SqliteFunction.RegisterFunction(T)
         Next
     End Sub
@@ -625,15 +608,6 @@ Public Class F_YEAR
     Public Overrides Function Invoke(args As Object()) As Object
         If args(0) Is Nothing OrElse IsDBNull(args(0)) Then Return DBNull.Value
         Return CLng(Convert.ToString(args(0), CultureInfo.InvariantCulture).Substring(0, 4))
-    End Function
-End Class
-
-<SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)>
-Public Class F_LEN
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(args As Object()) As Object
-        If args(0) Is Nothing OrElse IsDBNull(args(0)) Then Return DBNull.Value
-        Return CLng(Convert.ToString(args(0), CultureInfo.InvariantCulture).TrimEnd(" "c).Length)
     End Function
 End Class
 
