@@ -67,7 +67,7 @@ Partial Public Class MainApp
                     ' The work-type label is tested in WHERE although the join is LEFT. Invoices
                     ' with no work type give NULL <> label, which is never true, so they are left
                     ' out along with the excluded label.
-                    ChaineSQL = ChaineSQL & "HABAFF.HABTYPTRAV.LIBELLE<>' + char(39) + '" & Apostrophe(Init._CON_SQLSERVER_.Reader.Fields("Libelle_Facture_A_Exclure").Value) & "' + char(39) + ' AND HABFACF.HABFACTUREFOURS.NUMPIECE Is Not Null '"
+                    ChaineSQL = ChaineSQL & "HABAFF.HABTYPTRAV.LIBELLE<>' + char(39) + '" & Valeur_Requete_Distante(Init._CON_SQLSERVER_.Reader.Fields("Libelle_Facture_A_Exclure").Value) & "' + char(39) + ' AND HABFACF.HABFACTUREFOURS.NUMPIECE Is Not Null '"
 
                     ' This assignment reads @MyString on its right-hand side before overwriting
                     ' it, so the SELECT text set just above must be complete by this point.
@@ -80,7 +80,7 @@ Partial Public Class MainApp
                     ' Each ''' pair closes and reopens the literal, so the category is written
                     ' into every inserted row as a quoted constant next to TP.MODEPAIEMENT rather
                     ' than being read from the source.
-                    ChaineSQL = ChaineSQL & "TP.VALIDATION,TP.DATVALPAIEMENT,TP.MODEPAIEMENT,'''+'" & Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value & "'+''',TP.LIBELLE,TP.UTILISCREAT"
+                    ChaineSQL = ChaineSQL & "TP.VALIDATION,TP.DATVALPAIEMENT,TP.MODEPAIEMENT,'''+'" & Valeur_Requete_Distante(Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value) & "'+''',TP.LIBELLE,TP.UTILISCREAT"
                     ' OPENQUERY accepts only a literal query, so the remote SELECT is spliced in
                     ' as text and the whole batch runs through EXEC. REPLACE doubles every quote
                     ' so the SELECT survives one more level of nesting. A type ID of 4 reaches the
@@ -208,7 +208,7 @@ Partial Public Class MainApp
                     ChaineSQL = ChaineSQL & "HABFACF.HABFACTUREFOURS.TYPFACTURE_ID=' + char(39) + '" & Init._CON_SQLSERVER_.Reader.Fields("Type_Facture_ID").Value & "' + char(39) + ' AND "
                     ' Equality also drops invoices with no work type, since NULL never equals the
                     ' label.
-                    ChaineSQL = ChaineSQL & "HABAFF.HABTYPTRAV.LIBELLE=' + char(39) + '" & Apostrophe(Init._CON_SQLSERVER_.Reader.Fields("Libelle_Facture").Value) & "' + char(39) "
+                    ChaineSQL = ChaineSQL & "HABAFF.HABTYPTRAV.LIBELLE=' + char(39) + '" & Valeur_Requete_Distante(Init._CON_SQLSERVER_.Reader.Fields("Libelle_Facture").Value) & "' + char(39) "
 
                     ChaineSQL = ChaineSQL & "set @MyString =  N' INSERT INTO Facture_Partenaire_Service ( Facture_Four_ID, Date_Creation, Date_Facture_Four, Num_Facture, "
                     ChaineSQL = ChaineSQL & "Libelle_Type_Facture, Montant_HT, Montant_TTC, Taux_TVA, Avoir, Num_Affaire, "
@@ -218,7 +218,7 @@ Partial Public Class MainApp
                     ChaineSQL = ChaineSQL & "TP.LIBELLETYPFACTURE, TP.MTHT, TP.MTTTC, TP.TAUXTVA, TP.AVOIR, "
                     ChaineSQL = ChaineSQL & "TP.AFFAIRECLIENT, TP.NUMPIECE, "
                     ChaineSQL = ChaineSQL & "TP.FOURNISSEURID, TP.NUMFOURAFACTURER, TP.PAIEMENT, TP.VALIDATION, "
-                    ChaineSQL = ChaineSQL & "TP.DATVALPAIEMENT, TP.MODEPAIEMENT,'''+'" & Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value & "'+''', TP.UTILISCREAT "
+                    ChaineSQL = ChaineSQL & "TP.DATVALPAIEMENT, TP.MODEPAIEMENT,'''+'" & Valeur_Requete_Distante(Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value) & "'+''', TP.UTILISCREAT "
                     ChaineSQL = ChaineSQL & "  FROM OPENQUERY(SS_HABICOPY,''' + REPLACE(@MyString, '''', '''''') + ''') AS TP '"
                     ChaineSQL = ChaineSQL & " EXEC    (@MyString)"
                     Init._CON_SQLSERVER_2_.Requete_Modifier(ChaineSQL)
@@ -250,7 +250,7 @@ Partial Public Class MainApp
                     ChaineSQL = ChaineSQL & "TP.LIBELLETYPFACTURE, TP.MTHT, TP.MTTTC, TP.TAUXTVA, "
                     ChaineSQL = ChaineSQL & "TP.AVOIR, TP.AFFAIRECLIENT, TP.NUMPIECE, TP.FOURNISSEURID, "
                     ChaineSQL = ChaineSQL & "TP.NUMFOURAFACTURER, TP.PAIEMENT, TP.VALIDATION, TP.DATVALPAIEMENT, "
-                    ChaineSQL = ChaineSQL & "TP.MODEPAIEMENT, '''+' " & Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value & "'+''', TP.UTILISCREAT "
+                    ChaineSQL = ChaineSQL & "TP.MODEPAIEMENT, '''+'" & Valeur_Requete_Distante(Init._CON_SQLSERVER_.Reader.Fields("Categorie_Facture").Value) & "'+''', TP.UTILISCREAT "
                     ChaineSQL = ChaineSQL & " FROM OPENQUERY(SS_HABICOPY,''' + REPLACE(@MyString, '''', '''''') + ''') AS TP '"
                     ChaineSQL = ChaineSQL & " EXEC    (@MyString)"
                     Init._CON_SQLSERVER_2_.Requete_Modifier(ChaineSQL)

@@ -288,14 +288,14 @@ Partial Public Class MainApp
 
                     ChaineSQL = "SELECT Debourse_prevu FROM Contrat_Avenant "
                     ' Num_Affaire is embedded as a literal with its single quotes doubled.
-                    ChaineSQL = ChaineSQL & "WHERE Num_Affaire='" & Convert.ToString(Init._CON_SQLSERVER_.Reader.Fields("Num_Affaire").Value).Replace("'", "''") & "' AND Modele = 'Contrat'"
+                    ChaineSQL = ChaineSQL & "WHERE Num_Affaire='" & Convert.ToString(Init._CON_SQLSERVER_.Reader.Fields("Num_Affaire").Value).Replace("'", "''") & "' AND Modele = 'Contrat' And Debourse_prevu <> 0"
                     Init._CON_SQLSERVER_2_.Requete_Lire(ChaineSQL)
                     If Init._CON_SQLSERVER_2_.Reader.RecordCount > 0 Then
 
                         Init._CON_SQLSERVER_2_.Reader.MoveFirst()
 
-                        ' The query above also returns contract rows already at 0, so the rows
-                        ' zeroed are simply the first NbTVA-1 in reader order.
+                        ' The query above returns the same NbTVA rows as the count, so the first
+                        ' NbTVA-1 in reader order are zeroed and the last keeps its amount.
                         For index = 1 To CInt(Init._CON_SQLSERVER_.Reader.Fields("NbTVA").Value) - 1
 
                             Init._CON_SQLSERVER_2_.Reader.Update("Debourse_prevu", CInt(0))

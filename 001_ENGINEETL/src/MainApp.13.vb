@@ -171,21 +171,22 @@ Partial Public Class MainApp
             RaiseEvent Send_Message("Fournisseurs : Table créée")
 
 
+            ' Every step runs even after one fails; the load reports False if any did.
             'Fournisseur de service 
-            Fournisseur_Service()
+            Dim Ok As Boolean = Fournisseur_Service()
             'Fournisseur de produit 
-            Fournisseur_Produit()
+            Ok = Fournisseur_Produit() And Ok
             'Entreprise artisan 
-            Entreprise_Artisan()
+            Ok = Entreprise_Artisan() And Ok
 
             'Rib
-            MAJ_RIB_Fournisseur()
+            Ok = MAJ_RIB_Fournisseur() And Ok
 
             'Mise à Jour A_Jour_RC et A_Jour_RD
-            A_Jour_RC()
-            A_Jour_RD()
+            Ok = A_Jour_RC() And Ok
+            Ok = A_Jour_RD() And Ok
 
-            Return True
+            Return Ok
 
         Catch ex As Exception
             RaiseEvent Send_Message("[ERR]" + ex.Message)

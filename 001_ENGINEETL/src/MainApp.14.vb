@@ -72,19 +72,21 @@ Partial Public Class MainApp
                     ' Cpt counts structures while RecordCount counts contract rows, so 3
                     ' structures with 5 contracts end the progress at 3/5.
                     Cpt = Cpt + 1
-                    If IsDBNull(Init._CON_SQLSERVER_.Reader.Fields("DATDEBCONTRATPART")) Then
-                        D_Debut = ""
+                    ' A missing date is written as NULL, a date in ISO form whatever the regional
+                    ' settings.
+                    If IsDBNull(Init._CON_SQLSERVER_.Reader.Fields("DATDEBCONTRATPART").Value) Then
+                        D_Debut = "NULL"
                     Else
-                        D_Debut = Init._CON_SQLSERVER_.Reader.Fields("DATDEBCONTRATPART").Value
+                        D_Debut = "'" & Format(Init._CON_SQLSERVER_.Reader.Fields("DATDEBCONTRATPART").Value, "yyyy-MM-dd") & "'"
                     End If
-                    If IsDBNull(Init._CON_SQLSERVER_.Reader.Fields("DATFINCONTRATPART")) Then
-                        D_Fin = ""
+                    If IsDBNull(Init._CON_SQLSERVER_.Reader.Fields("DATFINCONTRATPART").Value) Then
+                        D_Fin = "NULL"
                     Else
-                        D_Fin = Init._CON_SQLSERVER_.Reader.Fields("DATFINCONTRATPART").Value
+                        D_Fin = "'" & Format(Init._CON_SQLSERVER_.Reader.Fields("DATFINCONTRATPART").Value, "yyyy-MM-dd") & "'"
                     End If
                     ' Only the signing manager (Signataire=1) of each structure gets the
                     ' partnership dates.
-                    ChaineSQL = "UPDATE Moach Set Date_Debut_Partenariat='" & D_Debut & "', Date_Fin_Partenariat='" & D_Fin & "' WHERE Structure_ID='" & Replace(Convert.ToString(Init._CON_SQLSERVER_.Reader.Fields("Structure_ID").Value), "'", "''") & "' AND Signataire=1"
+                    ChaineSQL = "UPDATE Moach Set Date_Debut_Partenariat=" & D_Debut & ", Date_Fin_Partenariat=" & D_Fin & " WHERE Structure_ID='" & Replace(Convert.ToString(Init._CON_SQLSERVER_.Reader.Fields("Structure_ID").Value), "'", "''") & "' AND Signataire=1"
                     Init._CON_SQLSERVER_2_.Requete_Modifier(ChaineSQL)
 
                     ' Skips every remaining contract row of the current structure, stopping at the

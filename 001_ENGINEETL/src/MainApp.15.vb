@@ -54,7 +54,11 @@ Partial Public Class MainApp
                         Statut = ""
                         If IsDBNull(Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value) Then
                             Signataire = ""
+                        Else
+                            Signataire = Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value
                         End If
+                        ' The lookahead moves on with this row, so that it stays one row ahead.
+                        Init._CON_SQLSERVER_2_.Reader.MoveNext()
 
                     Else
 
@@ -78,12 +82,16 @@ Partial Public Class MainApp
                                 Init._CON_SQLSERVER_2_.Reader.MoveLast()
                             End If
 
+                            ' A next row with no label or no signatory cannot be merged, so this
+                            ' row's own label and signatory are written.
                             If IsDBNull(Init._CON_SQLSERVER_2_.Reader.Fields("libelle").Value) Then
-                                Statut = ""
+                                Statut = Init._CON_SQLSERVER_.Reader.Fields("libelle").Value
+                                Signataire = Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value & ""
                             Else
 
                                 If IsDBNull(Init._CON_SQLSERVER_2_.Reader.Fields("Signataire").Value) Then
-                                    Signataire = ""
+                                    Statut = Init._CON_SQLSERVER_.Reader.Fields("libelle").Value
+                                    Signataire = Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value & ""
                                 Else
                                     ' The next row belongs to another structure, so this row
                                     ' stands alone and its own libelle and Signataire are written
@@ -91,7 +99,7 @@ Partial Public Class MainApp
                                     If Init._CON_SQLSERVER_.Reader.Fields("NumStructure").Value <> Init._CON_SQLSERVER_2_.Reader.Fields("NumStructure").Value Then
                                         BOOL_GROUPAGE = True
                                         Statut = Init._CON_SQLSERVER_.Reader.Fields("libelle").Value
-                                        Signataire = Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value
+                                        Signataire = Init._CON_SQLSERVER_.Reader.Fields("Signataire").Value & ""
                                     End If
 
                                     Do While Not Init._CON_SQLSERVER_.Reader.EOF And (BOOL_GROUPAGE = False)

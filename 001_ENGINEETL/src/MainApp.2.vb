@@ -245,7 +245,7 @@ Partial Public Class MainApp
 
                     CON.Ouvrir_Base(ConnectModeEnum.adModeReadWrite)
                     Rs.Open("SELECT count(Name) FROM MSysObjects WHERE Name='" & Replace(Table_Name, "'", "''") & "'", CON.cn, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified)
-                    If Rs.RecordCount > 0 Then
+                    If Rs.Fields(0).Value > 0 Then
                         CON.cn.Execute("DROP TABLE " & Table_Name)
                         Drop_Table = True
                     Else

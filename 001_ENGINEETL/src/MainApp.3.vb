@@ -330,10 +330,11 @@ Partial Public Class MainApp
             ' Contrat_Signe_Clt_CH becomes accepted amendments minus the product amount. For
             ' example, 10000 accepted minus 2000 of 'Facture produits' gives 8000. Contrat_Produit
             ' must already be filled and zeroed, so Contrat_Produit() has to run before this
-            ' function.
-            ChaineSQL = "UPDATE Chantier SET Chantier.Contrat_Signe_Clt_CH= Chantier.Contrat_Signe_Clt_CH-(SELECT Sum(C.Contrat_Produit) AS Produit_Torvevan FROM chantier C"
+            ' function. Every row of an affaire holds the same product amount, so it is taken once
+            ' (Max) even when the affaire has several rows.
+            ChaineSQL = "UPDATE Chantier SET Chantier.Contrat_Signe_Clt_CH= Chantier.Contrat_Signe_Clt_CH-(SELECT Max(C.Contrat_Produit) AS Produit_Torvevan FROM chantier C"
             ChaineSQL += " WHERE Chantier.Num_Affaire = C.Num_Affaire GROUP BY C.Num_Affaire "
-            ChaineSQL += "HAVING Sum(C.Contrat_Produit) Is Not Null)"
+            ChaineSQL += "HAVING Max(C.Contrat_Produit) Is Not Null)"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             RaiseEvent Statut_Actu("Chantier : Données modifiées 6/33")
             Contrat_Sign_Clt_CH = True

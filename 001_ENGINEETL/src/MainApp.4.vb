@@ -203,12 +203,12 @@ Partial Public Class MainApp
             ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Client_Total=0 WHERE Facture_Client_Total IS NULL"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Client_Total= (SELECT Sum(Facture_Client_Travaux.Montant_HT) AS Somme_Montant FROM Facture_Client_Travaux "
-            ChaineSQL &= "WHERE Chantier.Num_Affaire=Facture_Client_Travaux.Num_Affaire AND (((Facture_Client_Travaux.Libelle_Facture)<>'Facture produits') AND Facture_Client_Travaux.Libelle_Facture<>'Facture Liée à EAT') "
+            ChaineSQL &= "WHERE Chantier.Num_Affaire=Facture_Client_Travaux.Num_Affaire AND (((Facture_Client_Travaux.Libelle_Facture)<>'Facture produits') AND Facture_Client_Travaux.Libelle_Type_Facture<>'Facture Liée à EAT') "
             ChaineSQL &= " GROUP BY Facture_Client_Travaux.Num_Affaire)"
             ' Only worksites that have at least one qualifying invoice are recalculated. All
             ' others keep the total already stored.
             ChaineSQL &= " WHERE chantier.Num_Affaire IN(SELECT Num_Affaire FROM Facture_Client_Travaux "
-            ChaineSQL &= " WHERE Facture_Client_Travaux.Libelle_Facture<>'Facture produits' AND Facture_Client_Travaux.Libelle_Facture<>'Facture Liée à EAT')"
+            ChaineSQL &= " WHERE Facture_Client_Travaux.Libelle_Facture<>'Facture produits' AND Facture_Client_Travaux.Libelle_Type_Facture<>'Facture Liée à EAT')"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             ' Penalties with Penalite_KDP = 0 are the same set summed into Penalite_GEOD. They are
             ' added on top of the invoiced amount.
@@ -240,6 +240,8 @@ Partial Public Class MainApp
             ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Partenaire_Produit=(SELECT Sum(Facture_Partenaire_Travaux.Montant_HT) AS Somme_Montant "
             ChaineSQL &= "FROM Facture_Partenaire_Travaux WHERE Chantier.Num_Affaire=Facture_Partenaire_Travaux.Num_Affaire AND (((Facture_Partenaire_Travaux.Libelle_Type_Facture)='Facture Produit CAMIF gérée par interface') AND ((Facture_Partenaire_Travaux.Num_Piece) Is Not Null)) "
             ChaineSQL &= " GROUP BY Facture_Partenaire_Travaux.Num_Affaire)"
+            Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
+            ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Partenaire_Produit=0 WHERE Facture_Partenaire_Produit IS NULL"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             RaiseEvent Statut_Actu("Chantier : Données modifiées 16/33")
             Return True
@@ -321,6 +323,8 @@ Partial Public Class MainApp
             ChaineSQL &= "WHERE Chantier.Num_Affaire=Facture_Partenaire_Travaux.Num_Affaire AND (((Facture_Partenaire_Travaux.Libelle_Type_Facture)='Facture centrale d''achat non lié à un déboursé' Or (Facture_Partenaire_Travaux.Libelle_Type_Facture)='Facture Entreprise non liée à un déboursé' Or (Facture_Partenaire_Travaux.Libelle_Type_Facture)='Facture Honoraire non liée à un déboursé') AND ((Facture_Partenaire_Travaux.Num_Piece) Is Not Null)) "
             ChaineSQL &= " GROUP BY Facture_Partenaire_Travaux.Num_Affaire)"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
+            ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Partenaire_Libre=0 WHERE Facture_Partenaire_Libre IS NULL"
+            Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             RaiseEvent Statut_Actu("Chantier : Données modifiées 20/33")
             Return True
         Catch ex As Exception
@@ -340,6 +344,8 @@ Partial Public Class MainApp
             ChaineSQL &= "WHERE Chantier.Num_Affaire=Facture_Partenaire_Travaux.Num_Affaire AND (((Facture_Partenaire_Travaux.Num_Piece) Is Not Null)) "
             ChaineSQL &= " GROUP BY Facture_Partenaire_Travaux.Num_Affaire "
             ChaineSQL &= "HAVING (((Sum(Facture_Partenaire_Travaux.Montant_HT_DEEE)) Is Not Null))) "
+            Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
+            ChaineSQL = "UPDATE Chantier SET Chantier.Facture_Partenaire_DEEE=0 WHERE Facture_Partenaire_DEEE IS NULL"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
             RaiseEvent Statut_Actu("Chantier : Données modifiées 21/33")
             Return True

@@ -256,6 +256,7 @@ Partial Public Class MainApp
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
 
             RaiseEvent Statut_Actu("Chantier : Données modifiées 30/33")
+            Return True
 
         Catch ex As Exception
             RaiseEvent Send_Message("[ERR]" & ex.Message)
@@ -285,6 +286,7 @@ Partial Public Class MainApp
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
 
             RaiseEvent Statut_Actu("Chantier : Données modifiées 31/33")
+            Return True
 
         Catch ex As Exception
             RaiseEvent Send_Message("[ERR]" & ex.Message)
@@ -314,6 +316,7 @@ Partial Public Class MainApp
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
 
             RaiseEvent Statut_Actu("Chantier : Données modifiées 32/33")
+            Return True
 
         Catch ex As Exception
             RaiseEvent Send_Message("[ERR]" & ex.Message)
@@ -339,6 +342,7 @@ Partial Public Class MainApp
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
 
             RaiseEvent Statut_Actu("Chantier : Données modifiées 33/33")
+            Return True
 
         Catch ex As Exception
             RaiseEvent Send_Message("[ERR]" & ex.Message)

@@ -23,8 +23,8 @@ Partial Public Class MainApp
             ' Type_Appel is varchar(7), which holds exactly "entrant" and "sortant" (7 characters
             ' each). A longer label would need a wider column.
             ChaineSQL = "create table Appel(Appel_ID varchar(22), Intervenant varchar(255), Type_Appel varchar(7), "
-            ChaineSQL += "Date_Appel date, Heure_Appel date, Est_Exploitable integer, Date_Message date, "
-            ChaineSQL += "Date_Rappel date, Heure_Rappel date, Tel_Client varchar(20), Nom_Client varchar(50), "
+            ChaineSQL += "Date_Appel date, Heure_Appel datetime, Est_Exploitable integer, Date_Message date, "
+            ChaineSQL += "Date_Rappel date, Heure_Rappel datetime, Tel_Client varchar(20), Nom_Client varchar(50), "
             ChaineSQL += "Commentaire text, Libelle_Destination_Appel varchar(50), Libelle_Media varchar(50), "
             ChaineSQL += "Libelle_Enseigne varchar(50), Libelle_Motif_Appel varchar(50))"
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)
@@ -328,7 +328,7 @@ Partial Public Class MainApp
             Drop_Table(Init._CONNECTION_STRING_SORTIE_, "Renseignement", Type_Base.TBSQLServer)
 
             ChaineSQL = "create table Renseignement(Renseignement_ID varchar(22), Num_Client varchar(22), Commentaire text, "
-            ChaineSQL += "Date_Creation date, Heure_Creation date, Libelle_Type_Documentation varchar(50), "
+            ChaineSQL += "Date_Creation date, Heure_Creation datetime, Libelle_Type_Documentation varchar(50), "
             ChaineSQL += "Libelle_Type_Renseignement varchar(50), Libelle_Media varchar(50))"
 
             Init._CON_SQLSERVER_.Requete_Modifier(ChaineSQL)

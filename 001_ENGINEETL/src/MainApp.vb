@@ -382,6 +382,7 @@ Partial Public Class MainApp
         Try
             Init._CON_SQLSERVER_.Fermer_Base()
             Init._CON_SQLSERVER_ = Nothing
+            Return True
         Catch ex As Exception
             FCT_GENE.Afficher_Erreur("Deconnexion_SQLServer:" & ex.Message, Init._LOG_FILE_, 1048576)
             Return False

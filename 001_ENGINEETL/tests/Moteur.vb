@@ -65,6 +65,12 @@ Public Class Moteur
         Return Valeurs
     End Function
 
+    ''' <summary>Recreates the warehouse's parameter tables, then runs the given inserts.</summary>
+    Public Shared Sub Parametres(ByVal Lignes As String)
+        Entrepot("DROP TABLE IF EXISTS Param_Facture; DROP TABLE IF EXISTS Param_Affaire; DROP TABLE IF EXISTS Param_Penalite;" &
+                 File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Parametres.sql")) & Lignes)
+    End Sub
+
     ''' <summary>The last working day, as Habicopy_Update expects it: Friday on a Monday.</summary>
     Public Shared Function Dernier_Jour_Ouvre() As String
         Return Today.AddDays(If(Today.DayOfWeek = DayOfWeek.Monday, -3, -1)).ToString("yyyy-MM-dd")

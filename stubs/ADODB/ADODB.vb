@@ -68,9 +68,11 @@ Public Class Fields
         Rs = R
     End Sub
 
-    Default Public ReadOnly Property Item(ByVal Name As String) As Field
+    ' A field by its name or its position.
+    Default Public ReadOnly Property Item(ByVal Name As Object) As Field
         Get
-            Dim I As Integer = Rs.Noms.FindIndex(Function(N) String.Equals(N, Name, StringComparison.OrdinalIgnoreCase))
+            If TypeOf Name Is Integer Then Return New Field(Rs, CInt(Name))
+            Dim I As Integer = Rs.Noms.FindIndex(Function(N) String.Equals(N, CStr(Name), StringComparison.OrdinalIgnoreCase))
             If I < 0 Then Throw New IndexOutOfRangeException("Item cannot be found in the collection: " & Name)
             Return New Field(Rs, I)
         End Get

@@ -234,7 +234,7 @@ Public Class Lot
 
     Private Function Traduire(Sql As String) As String
         ' OPENQUERY(L, 'q') runs q on L's schema files, attached under their schema names.
-        Sql = Regex.Replace(Sql, "OPENQUERY\s*\(\s*(\w+)\s*,\s*'((?:[^']|'')*)'\s*\)", Function(M) Serveur_Lie(M.Groups(1).Value, "") & "(" & Jointures_Oracle(M.Groups(2).Value.Replace("''", "'")) & ")", RegexOptions.IgnoreCase)
+        Sql = Regex.Replace(Sql, "OPENQUERY\s*\(\s*(\w+)\s*,\s*'((?:[^']|'')*)'\s*\)", Function(M) Serveur_Lie(M.Groups(1).Value, "") & "(" & Jointures_Oracle(Alias_Oracle(M.Groups(2).Value.Replace("''", "'"))) & ")", RegexOptions.IgnoreCase)
         Sql = Hors_Chaines(Sql, Function(S)
                                     S = Regex.Replace(S, "\b(\w+)\.\.(\w+)\.", Function(M) Serveur_Lie(M.Groups(1).Value, M.Groups(2).Value) & M.Groups(2).Value & ".")
                                     S = Regex.Replace(S, "\b(\w+)\.dbo\.", AddressOf Nom_Base, RegexOptions.IgnoreCase)
@@ -449,6 +449,14 @@ Public Class Lot
         Next
         If Restantes.Count > 0 Then Sb.Append(" WHERE " & String.Join(" AND ", Restantes.Select(Function(C) C.Trim())))
         Return Sb.Append(" ").Append(String.Concat(Noeuds.Skip(Fin))).ToString()
+    End Function
+
+    ' Oracle names a table that has an alias by its alias alone: schema.alias.column is an invalid identifier.
+    Private Shared Function Alias_Oracle(Requete As String) As String
+        For Each A As Match In Regex.Matches(Requete, "\b\w+\.\w+\s+(?!(?:AS|ON|LEFT|RIGHT|INNER|FULL|JOIN|WHERE|GROUP|ORDER|UNION|FROM)\b)(\w+)", RegexOptions.IgnoreCase)
+            If Regex.IsMatch(Requete, "\b\w+\." & A.Groups(1).Value & "\.\w", RegexOptions.IgnoreCase) Then Throw New SqliteException("ORA-00904: """ & A.Groups(1).Value & """: invalid identifier")
+        Next
+        Return Requete
     End Function
 
     ' Whether a FROM item (name [[AS] alias]) is the table that a column's qualifier names.
