@@ -25,7 +25,6 @@ case "$1" in
     creer_base run/access/BDD_Compta.mdb 002_ExportSage/src/sql/BDD_Compta.sql
     creer_base run/access/BDD_Pilotage.mdb 006_ExportHebdoSage/src/sql/BDD_Pilotage.sql
     mkdir -p run/sage/source run/sage/destination run/sage/sauvegarde run/sage/eat
-    touch run/Export_Sage.log
     demarrer_mail || exit 1
     fenetre 002_ExportSage/src/bin/Debug/net48/Export_Sage.exe ${2:+"$2"}
     sleep 1 ;;

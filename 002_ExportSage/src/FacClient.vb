@@ -39,7 +39,7 @@ Module FacClient
 
          ' This makes sure the output file exists even when no line was written.
          If nb_ligne_cli_ecrites = 0 Then
-            File.Create(Fichier_Fact_Client_Sortie)
+            File.Create(Fichier_Fact_Client_Sortie).Close()
          End If
          lecteur.Close()
          lecteur = Nothing
@@ -282,18 +282,20 @@ Module FacClient
          con = Nothing
          ' si une ligne tva est existante, on génère un fichier d'erreur car il s'agit d'une d3e
          typTVATemp = Mid(ligne, 101 + i * 42, 1)
-         If typTVATemp <> " " Then
+         ' A line that ends after its last block gives "" here, which is no block either.
+         If Trim(typTVATemp) <> "" Then
             Afficher_Erreur("CLIENT : D3E Détectée!!! : " & typTVATemp)
-            ' The amounts here are read at the first block's positions (offset 0), not at block i.
-            ' Type_TVA keeps the value from the last block read.
-            ligneTVATemp.Taux_TVA = Mid(ligne, 102, 5)
-            ligneTVATemp.Montant_TVA = FormatNumber(Trim(Mid(ligne, 107, 12)), , , , False)
-            ligneMontTVATemp.Montant_HT = FormatNumber(Trim(Mid(ligne, 119, 12)), , , , False)
-            ligneMontTVATemp.Montant_TTC = FormatNumber(Trim(Mid(ligne, 131, 12)), , , , False)
+            ' The amounts are read at the extra block i. Type_TVA keeps the value from the last
+            ' block read.
+            ligneTVATemp.Taux_TVA = Mid(ligne, 102 + i * 42, 5)
+            ligneTVATemp.Montant_TVA = FormatNumber(Trim(Mid(ligne, 107 + i * 42, 12)), , , , False)
+            ligneMontTVATemp.Montant_HT = FormatNumber(Trim(Mid(ligne, 119 + i * 42, 12)), , , , False)
+            ligneMontTVATemp.Montant_TTC = FormatNumber(Trim(Mid(ligne, 131 + i * 42, 12)), , , , False)
             Recuperer_Valeurs_Tx_TVA(ligneTVATemp, ligneFacClient.Ligne_Fac.Corps_En_Tete)
             Recuperer_Valeurs_Mtt_TVA(ligneMontTVATemp, ligneFacClient.Ligne_Fac.Corps_En_Tete)
             ligneFacClient.Ligne_Fac.Corps_Pied.Type_Ecriture = ligneTVATemp.Corps_Pied.Type_Ecriture
-            ligneFacClient.Ligne_Fac.Corps_Pied.Sens_Ecriture = ligneTVATemp.Corps_Pied.Sens_Ecriture
+            ' The header takes the side opposite to the VAT line's, as in the loop above.
+            ligneFacClient.Ligne_Fac.Corps_Pied.Sens_Ecriture = If(ligneTVATemp.Corps_Pied.Sens_Ecriture = _DEBIT_, _CREDIT_, _DEBIT_)
             ligneFacClient.Lignes_Tx_TVA.Add(ligneTVATemp)
             ligneFacClient.Lignes_Mtt_TVA.Add(ligneMontTVATemp)
          End If

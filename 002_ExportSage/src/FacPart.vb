@@ -63,7 +63,7 @@ Module FacPart
             If nb_ligne_part_ecrites = 0 Then
                 ' Creates the output even when nothing was written, so the export file exists
                 ' after any run that reaches this point.
-                File.Create(Fichier_Fact_Part_Sortie)
+                File.Create(Fichier_Fact_Part_Sortie).Close()
 
             End If
 
@@ -388,6 +388,7 @@ Module FacPart
 
                 Fournisseur_Exonere = CInt(dr.Item("ST"))
             End If
+            dr.Close()
 
             If Fournisseur_Exonere = 0 Then
                 Return False
@@ -966,6 +967,7 @@ Module FacPart
                     Sous_Traitant = CInt(dr.Item("ST"))
                 End If
             End If
+            dr.Close()
 
             If Sous_Traitant = 0 Then
                 Return False

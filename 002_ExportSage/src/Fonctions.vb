@@ -17,6 +17,8 @@ Module Fonctions
             Dim Sw As StreamWriter
             Dim Ch As String
 
+            ' A log that does not exist yet has nothing to trim; the next write creates it.
+            If Not File.Exists(Nom_Fichier) Then Return
             Sr = New StreamReader(Nom_Fichier)
             Ch = Sr.ReadToEnd
 
@@ -250,9 +252,8 @@ Module Fonctions
             Nb_Lignes_Fichier = 0
             Texte = sw.ReadLine
 
-            ' A string compared with Nothing in VB equals "", so counting stops at the first empty
-            ' line as well as at end of file.
-            While Not Texte = Nothing
+            ' Counting stops at end of file only; an empty line counts.
+            While Texte IsNot Nothing
                 Nb_Lignes_Fichier = Nb_Lignes_Fichier + 1
                 Texte = sw.ReadLine
 
@@ -305,7 +306,7 @@ Module Fonctions
                     ' place.
                     Resultat = Separateur
                 End If
-                Resultat = Resultat & Type_Travaux_Axe2(reader("Type_Travaux_Habitat")) & Separateur
+                Resultat = Resultat & Type_Travaux_Axe2(reader("Type_Travaux_Habitat") & "") & Separateur
 
 
                 Resultat = Resultat & Num_Chantier & Separateur

@@ -222,7 +222,7 @@ Module Fonctions_Sign_Four
                     EMail_Fochable.Siren = Recupere_champN(Ligne, 2)
                     Tab_Email_Fochalbe.Add(EMail_Fochable)
                 End If
-            Loop Until Ligne = Nothing
+            Loop Until Ligne Is Nothing
 
             'on referme le sr et le fs
             sr.Close()

@@ -19,7 +19,7 @@ Module General
                 Afficher_Erreur("Argument : " & Arguments(1))
                 ' C_d vaut : c_d2013-09-08 Ex : Export_Sage/c_d2013-09-08
 
-                Select Case Mid(Arguments(1), 2, 1)
+                Select Case Mid(Arguments(1), 3, 1)
                     Case "d"
                         Argu = Mid(Arguments(1), 4, 10)
                 End Select

@@ -120,7 +120,7 @@ Module Liste_Affaires
             End While
             ' When no deal is found, the output file is still created, empty.
             If nb_ligne_liste_aff_ecrites = 0 Then
-                IO.File.Create(Fichier_Liste_Affaires_Sortie)
+                IO.File.Create(Fichier_Liste_Affaires_Sortie).Close()
             End If
             Command = Nothing
             Resultat.Close()

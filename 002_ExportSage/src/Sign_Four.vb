@@ -54,7 +54,7 @@ Module Sign_Four
             ' On crée un fichier null si aucune ligne écrite
             If Parametres.nb_lignes_fochalbe_ecrites = 0 Then
                 ' Ensures the destination file exists even when the source holds no lines.
-                File.Create(Parametres.Repertoire_Destination_Sage + Parametres.Fichier_fochalbe)
+                File.Create(Parametres.Repertoire_Destination_Sage + Parametres.Fichier_fochalbe).Close()
             End If
 
             'on referme le sr et le fs

@@ -87,12 +87,12 @@ Module facPartenaireEat
                         Case Else
                             Ajouter_Ligne_Fichier(Fichier_facPartenaireEat_Sortie, Ligne_Tempo)
                     End Select
+                    ' Only lines read are counted, not the end of the file.
+                    Compteur_Lignes = Compteur_Lignes + 1
                 End If
-
-                Compteur_Lignes = Compteur_Lignes + 1
             Loop Until Ligne_Tempo Is Nothing
             If Compteur_Lignes = 0 Then
-                System.IO.File.Create(Fichier_facPartenaireEat_Sortie)
+                System.IO.File.Create(Fichier_facPartenaireEat_Sortie).Close()
             End If
             ' The reader and the stream must be closed before the delete, or the input file stays
             ' locked.

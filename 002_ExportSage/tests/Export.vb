@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Linq
 Imports Mono.Data.Sqlite
 Imports Export_Sage
+Imports System.Windows.Forms
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -50,7 +51,8 @@ Public Class Export_Tests
         Dim E As New Export("0")
         EXEC_LST_AFF = "N" : EXEC_PART_EAT = "N" : EXEC_CLI_EAT = "N"
         File.WriteAllLines(E.Dossier & "sage/source/fochalbe.txt", {"F1%Dupont SA%111111111%x", "F2%Martin%222222222%y"})
-        File.WriteAllLines(E.Dossier & "sage/source/bechalbe.txt", {"B%b%111111111%" & String.Join("%", Enumerable.Repeat("", 20)) & "%dupont@x.fr"})
+        ' The e-mail file holds an empty line before the supplier's e-mail.
+        File.WriteAllLines(E.Dossier & "sage/source/bechalbe.txt", {"", "B%b%111111111%" & String.Join("%", Enumerable.Repeat("", 20)) & "%dupont@x.fr"})
         E.Base_Access("BDD_Pilotage", "INSERT INTO StructureCCH VALUES ('VMO1', '111111111', '11111111100011');" &
                       "INSERT INTO StructureCCH_Administratif VALUES ('VMO1', 1);" &
                       "INSERT INTO Fournisseurs VALUES ('222222222', '22222222200022'); INSERT INTO Fournisseurs VALUES ('222222222', '2222')")
@@ -70,6 +72,40 @@ Public Class Export_Tests
             Assert.Contains("Subject: Interfaces Sage", Mail)
             Assert.Contains("Fichier Signaletique Fournisseur source supprim", Mail)
         End Using
+
+        ' An empty supplier file gives an empty output file, closed for the steps after it.
+        File.WriteAllText(E.Dossier & "sage/source/fochalbe.txt", "")
+        Sign_Four.Sign_Fournisseur()
+        Using Sortie As New FileStream(E.Dossier & "sage/destination/fochalbe.txt", FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.Equal(0L, Sortie.Length)
+        End Using
+    End Sub
+
+    ''' <summary>A fixed-width client invoice line: header, total, then the VAT blocks of 42 characters.</summary>
+    Private Shared Function Ligne_Client(ByVal Num As String, ByVal Ttc As String, ByVal Blocs As String()) As String
+        Return (Num & "ENTETE01A000001 15/06/2025" & Space(45)).Substring(0, 80) & Ttc.PadLeft(12) & "EUR" & Space(5) & String.Concat(Blocs)
+    End Function
+
+    Private Shared Function Bloc(ByVal Type As String, ByVal Taux As String, ByVal Tva As String, ByVal Ht As String, ByVal Ttc As String) As String
+        Return Type & Taux.PadLeft(5) & Tva.PadLeft(12) & Ht.PadLeft(12) & Ttc.PadLeft(12)
+    End Function
+
+    <Fact>
+    Public Sub Le_fichier_client_ecrit_entete_TVA_HT_et_le_bloc_D3E()
+        Dim E As New Export("1")
+        E.Base_Access("BDD_Compta", "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('FC0000001', 'A000001', 'W', 20, '0');" &
+                      "INSERT INTO Compta_Facture_Client (Num_Facture, Num_Affaire, Type_Facture, Taux_TVA, Avoir) VALUES ('FC0000002', 'A000001', 'W', 20, '0')")
+        Dim Tva20 As String = Bloc("2", "20,00", "20,00", "100,00", "120,00")
+        ' The first invoice ends right after its one block; the second has a fifth, D3E, block.
+        File.WriteAllLines(E.Dossier & "sage/source/faccli.txt", {Ligne_Client("FC0000001", "120,00", {Tva20}),
+                                                                  Ligne_Client("FC0000002", "125,00", {Tva20, Space(42), Space(42), Space(42), Bloc("0", "0,00", "0,00", "5,00", "5,00")})})
+
+        FacClient.Parcourir_Fichier_FacClient(E.Dossier & "sage/source/faccli.txt")
+
+        ' Piece, HT, TTC, VAT amount, account and side of each line written.
+        Assert.Equal({"FC0000001;;120,00;;411100;D", "FC0000001;;;20,00;445720;C", "FC0000001;100,00;120,00;;706100;C",
+                      "FC0000002;;125,00;;411100;D", "FC0000002;;;20,00;445720;C", "FC0000002;100,00;120,00;;706100;C", "FC0000002;5,00;5,00;;706100;C"},
+                     File.ReadAllLines(Fichier_Fact_Client_Sortie).Select(Function(L) String.Join(";", L.Split(";"c).Where(Function(C, I) {0, 5, 6, 10, 11, 12}.Contains(I)))).ToArray())
     End Sub
 
     <Fact>
@@ -111,6 +147,12 @@ Public Class Export_Tests
         Assert.Equal({"445620", "2", "604100", "2", "445621", "200", "604110", "200"},
                      Lignes.Skip(1).SelectMany(Function(L) L.Split(";"c).Skip(11).Take(2)).ToArray())
         Assert.False(File.Exists(Fichier_facPartenaireEat_Sortie))
+
+        ' An empty file stays in place, empty.
+        File.WriteAllText(Fichier_facPartenaireEat, "")
+        facPartenaireEat.Parcourir_Fichier_FacPartEat()
+        Assert.Equal("", File.ReadAllText(Fichier_facPartenaireEat))
+        Assert.False(File.Exists(Fichier_facPartenaireEat_Sortie))
     End Sub
 
     <Fact>
@@ -136,6 +178,17 @@ Public Class Export_Tests
     <Fact>
     Public Sub Un_log_trop_long_garde_ses_dernieres_lignes_entieres_et_recoit_la_nouvelle()
         Dim E As New Export("1")
+        ' The first line of a log that does not exist yet creates it, with no message box waiting.
+        File.Delete(E.Dossier & "Export_Sage.log")
+        Dim Premiere As New Threading.Thread(Sub() Afficher_Erreur("premiere"))
+        Premiere.IsBackground = True
+        Premiere.Start()
+        Dim Fini As Boolean = Premiere.Join(TimeSpan.FromSeconds(30))
+        ' A message box left waiting is closed, so that the run can end.
+        If Not Fini Then Application.OpenForms.Cast(Of Form)().ToList().ForEach(Sub(Boite) Boite.Invoke(Sub() Boite.Close()))
+        Assert.True(Fini)
+        Assert.EndsWith(" : premiere", File.ReadAllText(E.Dossier & "Export_Sage.log").TrimEnd())
+
         Dim Lignes As String() = Enumerable.Range(1, 50).Select(Function(I) "ligne " & I.ToString("00") & " : message").ToArray()
         File.WriteAllLines(E.Dossier & "Export_Sage.log", Lignes)
         _MAX_SIZE_LOG_ = "800"
