@@ -34,7 +34,6 @@ case "$1" in
     # The program's C:\Bases\... paths land under the folder "C:" of the working folder.
     creer_base "C:/Bases/BDD_Compta.mdb" 002_ExportSage/src/sql/BDD_Compta.sql
     mkdir -p "C:/Bases/Sage_SAV"
-    touch "C:/Bases/Sage_SAV/Export_Sage_Date.log"
     fenetre 003_ExportSageDate/src/bin/Debug/net48/Export_Sage_Date.exe ;;
   *) echo "usage: ./start.sh affaireannul|ihmetl|exporthebdosage|exportsage|exportsagedate" >&2; exit 2 ;;
 esac

@@ -6,6 +6,8 @@ Module Fonctions
     ' Videer un fichier texte, pour le nettoyer
     Public Sub Vider_Log(ByVal Nom_Fichier As String, ByVal Texte As String)
         Try
+            ' A log that does not exist yet has nothing to trim; the next write creates it.
+            If Not File.Exists(Nom_Fichier) Then Return
             ' Vérifier que le fichier ne contient pas plus de 1 Mo
             Dim Fichier As New StreamReader(Nom_Fichier)
             Dim Donnees_Log As String
@@ -88,7 +90,7 @@ Module Fonctions
                     ' region;travaux;chantier;RefOpe.
                     Ligne_Axe2 = ";"
                 End If
-                Ligne_Axe2 += Type_Travaux_Axe2(Lecteur.Item("Type_Travaux_Habitat"))
+                Ligne_Axe2 += Type_Travaux_Axe2(Lecteur.Item("Type_Travaux_Habitat") & "")
                 Ligne_Axe2 += ";" & Num_Chantier & ";"
                 Ligne_Axe2 &= Lecteur.Item("RefOpe")
             End If
@@ -111,8 +113,7 @@ Module Fonctions
         Dim Trouve As Boolean
         Trouve = False
         i = 0
-        ' The code must be in the table, because with no match i ends at the row count and
-        ' TB_Travaux(i, 1) is out of range.
+        ' With no match, i ends at the row count and the result is an empty field.
         While Not Trouve And i < TB_Travaux.GetLength(0)
             If TB_Travaux(i, 0) = Tra Then
                 Trouve = True
@@ -120,7 +121,7 @@ Module Fonctions
                 i = i + 1
             End If
         End While
-        Type_Travaux_Axe2 = TB_Travaux(i, 1)
+        Type_Travaux_Axe2 = If(Trouve, TB_Travaux(i, 1), "")
     End Function
 
     ' Table de correspondance des régions pour les codes de l'axe 2 (région)
@@ -136,7 +137,7 @@ Module Fonctions
                 i = i + 1
             End If
         End While
-        Region_Axe2 = TB_Region(i, 1)
+        Region_Axe2 = If(Trouve, TB_Region(i, 1), "")
     End Function
 
     ' Gérer l'affichage des erreurs

@@ -20,7 +20,9 @@ Public Class Axe2_Tests
             Cn.Open()
             Using Cmd As New SqliteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BDD_Compta.sql")) &
                                            "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A1', '3', 'Rénovation', 'OP1');" &
-                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A2', NULL, 'CMI', 'OP2')", Cn)
+                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A2', NULL, 'CMI', 'OP2');" &
+                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A3', '12', 'Piscine', 'OP3');" &
+                                           "INSERT INTO Compta_Affaire (Num_Affaire, Num_Region, Type_Travaux_Habitat, RefOpe) VALUES ('A4', '3', NULL, 'OP4')", Cn)
                 Cmd.ExecuteNonQuery()
             End Using
         End Using
@@ -34,8 +36,16 @@ Public Class Axe2_Tests
 
     <Fact>
     Public Sub Une_affaire_sans_region_garde_le_premier_champ_vide_et_le_journalise()
+        ' The first message creates the log.
+        File.Delete(Log)
         Assert.Equal(";CMI_;A2;OP2", Fonctions.Recuperer_Axe2("A2"))
         Assert.Contains("Région absente sur le chantier A2", File.ReadAllText(Log))
+    End Sub
+
+    <Fact>
+    Public Sub Un_code_inconnu_ou_un_type_absent_laisse_son_champ_vide()
+        Assert.Equal(";;A3;OP3", Fonctions.Recuperer_Axe2("A3"))
+        Assert.Equal("R3;;A4;OP4", Fonctions.Recuperer_Axe2("A4"))
     End Sub
 
     <Fact>
