@@ -66,12 +66,12 @@ Module Fonctions
         Dim my_stream As System.IO.StreamWriter = Nothing
 
         Try
-            ' Opens in append mode and reopens for every line; any failure is swallowed, so the
-            ' line is dropped without a log entry.
+            ' Opens in append mode and reopens for every line; a line that cannot be written is
+            ' logged.
             my_stream = New System.IO.StreamWriter(Chemin_Fichier, True)
             my_stream.WriteLine(Ligne)
-        Catch
-            'fichier non trouve
+        Catch ex As System.Exception
+            Afficher_Erreur(ex.Message)
         Finally
             If my_stream IsNot Nothing Then
                 my_stream.Close()

@@ -7,8 +7,8 @@ Imports System.Data.OleDb
 
 Module Interface_Client
     ''' <summary>
-    ''' Errors are logged and not rethrown; the counts are logged only when the whole loop
-    ''' completes.
+    ''' Errors are logged, then rethrown so that the caller does not mark the export done; the
+    ''' counts are logged only when the whole loop completes.
     ''' </summary>
     Public Sub Traitment_Interface_Client()
         Try
@@ -106,6 +106,7 @@ Module Interface_Client
             OCONNChaine_Pilotage = Nothing
         Catch ex As Exception
             Call Afficher_Erreur(ex.Message)
+            Throw
         End Try
     End Sub
 End Module
