@@ -309,6 +309,7 @@ Partial Public Class MainApp
                     Init._CON_SQLSERVER_.Reader.MoveNext()
 
                 End While
+                Init._CON_SQLSERVER_2_.Fermer_Base()
             End If
             Return True
         Catch ex As Exception
@@ -352,6 +353,7 @@ Partial Public Class MainApp
                     Init._CON_SQLSERVER_.Reader.MoveNext()
 
                 End While
+                Init._CON_SQLSERVER_2_.Fermer_Base()
             End If
             Return True
         Catch ex As Exception

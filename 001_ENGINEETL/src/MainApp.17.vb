@@ -137,7 +137,7 @@ Partial Public Class MainApp
         Catch err As Exception
             RaiseEvent Send_Message("[ERR]" + err.Message)
             Afficher_Erreur("Main_Regroupt_Support:" + err.Message, Init._LOG_FILE_, 1048576L)
-            Return (True)
+            Return (False)
         End Try
     End Function
 

@@ -251,6 +251,8 @@ Partial Public Class MainApp
                     Else
                         Drop_Table = False
                     End If
+                    Rs.Close()
+                    CON.cn.Close()
 
             End Select
 
