@@ -87,6 +87,9 @@ namespace Affaire_annuléé_ADV_2
                 sqlReader.Close();
                 cmdSqlExtract.Dispose(); cmdSqlExtract = null;
                 cmdSqlPilotage.Dispose(); cmdSqlPilotage = null;
+                // Creer_csv opens its own Extract_CH connection.
+                Main.connectP.Close();
+                Main.connectE.Close();
                 // Creer_csv must run first because it sets FCsv. If it fails before that, FCsv
                 // stays null and the attachment in Envoie_csv throws into its catch.
                 Creer_csv();
@@ -338,6 +341,7 @@ namespace Affaire_annuléé_ADV_2
 
                 sqlReader.Close();
                 cmdSqlExtract4.Dispose(); cmdSqlExtract4 = null;
+                Main.connectE.Close();
 
             }
             catch (Exception ex)
