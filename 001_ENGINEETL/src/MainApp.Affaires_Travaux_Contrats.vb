@@ -298,7 +298,7 @@ Partial Public Class MainApp
                         ' NbTVA-1 in reader order are zeroed and the last keeps its amount.
                         For index = 1 To CInt(Init._CON_SQLSERVER_.Reader.Fields("NbTVA").Value) - 1
 
-                            Init._CON_SQLSERVER_2_.Reader.Update("Debourse_prevu", CInt(0))
+                            Init._CON_SQLSERVER_2_.Reader.Update("Debourse_prevu", 0)
                             Init._CON_SQLSERVER_2_.Reader.MoveNext()
 
                         Next

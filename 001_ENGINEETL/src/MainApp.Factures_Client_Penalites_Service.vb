@@ -55,7 +55,7 @@ Partial Public Class MainApp
                 ChaineSQL &= " SELECT * FROM OPENQUERY(SS_HABICOPY,''' + REPLACE(@MyString, '''', '''''') + ''')' "
                 ChaineSQL &= " EXEC    (@MyString)"
                 Init._CON_SQLSERVER_2_.Requete_Modifier(ChaineSQL)
-                RaiseEvent Statut_Actu("Facture_Client_Penalites : Insertion données " & CStr(i) & "/" & CStr(Init._CON_SQLSERVER_.Reader.RecordCount))
+                RaiseEvent Statut_Actu("Facture_Client_Penalites : Insertion données " & i & "/" & Init._CON_SQLSERVER_.Reader.RecordCount)
                 Init._CON_SQLSERVER_.Reader.MoveNext()
             Next
             Init._CON_SQLSERVER_2_.Fermer_Base()
@@ -159,7 +159,7 @@ Partial Public Class MainApp
                     Init._CON_SQLSERVER_2_.Requete_Modifier(ChaineSQL)
                 End If
                 Init._CON_SQLSERVER_.Reader.MoveNext()
-                RaiseEvent Statut_Actu("Facture_Client_Service : Insertion données " & CStr(i) & "/" & CStr(Init._CON_SQLSERVER_.Reader.RecordCount))
+                RaiseEvent Statut_Actu("Facture_Client_Service : Insertion données " & i & "/" & Init._CON_SQLSERVER_.Reader.RecordCount)
             Next
             Init._CON_SQLSERVER_2_.Fermer_Base()
             Init._CON_SQLSERVER_2_ = Nothing

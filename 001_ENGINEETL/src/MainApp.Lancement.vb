@@ -28,7 +28,7 @@ Partial Public Class MainApp
 
                     ' This runs only after Habicopy_Update succeeds, and before the SQL Server
                     ' connection is opened.
-                    Habicoy_Update_NB()
+                    Habicopy_Update_NB()
 
                     If Connexion_SQLServer() Then
 

@@ -90,7 +90,7 @@ Partial Public Class MainApp
             End If
 
             'Calcul de la marge centrale
-            MargeCentrale = CDbl(DebourseCentrale) / 0.83 * 0.17
+            MargeCentrale = DebourseCentrale / 0.83 * 0.17
 
             'On retourne la marge théo
             Calcul_MargeTheo = Marge + MargeCentrale

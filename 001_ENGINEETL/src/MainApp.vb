@@ -98,7 +98,7 @@ Partial Public Class MainApp
                 ' Weekday with Sunday as first day gives 2 for Monday. A Monday run expects the
                 ' latest date to be the Friday before (today minus 3), so weekend days with no
                 ' records do not fail the check. Any other day expects yesterday.
-                Dim jDay As Integer = Weekday(CDate(Format(Date_Systeme, "dd/MM/yyyy")), FirstDayOfWeek.Sunday)
+                Dim jDay As Integer = Weekday(Date_Systeme, FirstDayOfWeek.Sunday)
                 If jDay = 2 Then ' si le jour en cours est lundi
                     If Format(Init._CON_ORACLE_.Oreader.Item("DATAPPEL"), "dd/MM/yyyy") = Format(Date_Systeme.AddDays(-3), "dd/MM/yyyy") Then
                         flg = True
@@ -141,7 +141,7 @@ Partial Public Class MainApp
 
                 Init._CON_ORACLE_.Oreader.Read()
 
-                Dim jDay As Integer = Weekday(CDate(Format(Date_Systeme, "dd/MM/yyyy")), FirstDayOfWeek.Sunday)
+                Dim jDay As Integer = Weekday(Date_Systeme, FirstDayOfWeek.Sunday)
                 If jDay = 2 Then ' si le jour en cours est lundi
                     If Format(Init._CON_ORACLE_.Oreader.Item("DATCREAT"), "dd/MM/yyyy") = Format(Date_Systeme.AddDays(-3), "dd/MM/yyyy") Then
                         flg = True
@@ -185,7 +185,7 @@ Partial Public Class MainApp
 
                 Init._CON_ORACLE_.Oreader.Read()
 
-                Dim jDay As Integer = Weekday(CDate(Format(Date_Systeme, "dd/MM/yyyy")), FirstDayOfWeek.Sunday)
+                Dim jDay As Integer = Weekday(Date_Systeme, FirstDayOfWeek.Sunday)
                 If jDay = 2 Then ' si le jour en cours est lundi
                     If Format(Init._CON_ORACLE_.Oreader.Item("DATECREATION"), "dd/MM/yyyy") = Format(Date_Systeme.AddDays(-3), "dd/MM/yyyy") Then
                         flg = True
@@ -229,7 +229,7 @@ Partial Public Class MainApp
 
                 Init._CON_ORACLE_.Oreader.Read()
 
-                Dim jDay As Integer = Weekday(CDate(Format(Date_Systeme, "dd/MM/yyyy")), FirstDayOfWeek.Sunday)
+                Dim jDay As Integer = Weekday(Date_Systeme, FirstDayOfWeek.Sunday)
                 If jDay = 2 Then ' si le jour en cours est lundi
                     If Format(Init._CON_ORACLE_.Oreader.Item("DATECREATION"), "dd/MM/yyyy") = Format(Date_Systeme.AddDays(-3), "dd/MM/yyyy") Then
                         flg = True
@@ -286,7 +286,7 @@ Partial Public Class MainApp
 
                 Init._CON_ORACLE_.Oreader.Read()
 
-                Dim jDay As Integer = Weekday(CDate(Format(Date_Systeme, "dd/MM/yyyy")), FirstDayOfWeek.Sunday)
+                Dim jDay As Integer = Weekday(Date_Systeme, FirstDayOfWeek.Sunday)
                 ' This uses the same Monday and yesterday rule as the other creation-date checks.
                 If jDay = 2 Then
                     If Format(Init._CON_ORACLE_.Oreader.Item("DATCREATION"), "dd/MM/yyyy") = Format(Date_Systeme.AddDays(-3), "dd/MM/yyyy") Then
@@ -317,7 +317,7 @@ Partial Public Class MainApp
         End Try
     End Function
 
-    Private Function Habicoy_Update_NB() As Boolean
+    Private Function Habicopy_Update_NB() As Boolean
 
     End Function
 
@@ -421,20 +421,20 @@ Partial Public Class MainApp
     Private Function Apostrophe(ByVal Chaine As String) As String
         Try
             Dim x As Integer = 0
-            Dim Pos As String
+            Dim Pos As Integer
             Dim LeftChaine As String
             Dim RightChaine As String
             Dim HoldChaine As String
 
             HoldChaine = ""
             RightChaine = ""
-            Pos = CStr(InStr(Chaine, "'"))
+            Pos = InStr(Chaine, "'")
 
             If Pos <> 0 Then
                 ' The loop count is the number of apostrophes, taken as the length lost when they
                 ' are all removed.
                 For x = 1 To Len(Chaine) - Len(Replace(Chaine, "'", "", , , CompareMethod.Text))
-                    Pos = CStr(InStr(Chaine, "'"))
+                    Pos = InStr(Chaine, "'")
                     ' LeftChaine keeps everything up to and including the apostrophe. One more
                     ' apostrophe is then appended, and the loop continues on the rest of the text.
                     LeftChaine = Mid(Chaine, 1, Pos)
