@@ -10,7 +10,7 @@ Module Fonctions
 #Region "LOGS"
 
 
-#Region "VidÚ une partie du fichier de log"
+#Region "Vidé une partie du fichier de log"
     Public Sub Vider_Log(ByVal Nom_Fichier As String, ByVal Texte As String)
         Try
             Dim Sr As StreamReader
@@ -23,7 +23,7 @@ Module Fonctions
             Ch = Sr.ReadToEnd
 
             If Ch.Length > CInt(_MAX_SIZE_LOG_) Then
-                'Si les derniers caractŔres forment une fin de ligne, on la coupe
+                'Si les derniers caractères forment une fin de ligne, on la coupe
                 If Right(Ch, 2) = ControlChars.NewLine Then Ch = Left(Ch, Len(Ch) - 2)
 
                 'On supprime une ligne
@@ -53,14 +53,12 @@ Module Fonctions
 
     Public Sub Ajouter_Ligne_Fichier(ByVal Nom_Fichier As String, ByVal Texte As String)
         Try
-            Dim Txt As String
-            Txt = Texte
             Dim FS As New FileStream(Nom_Fichier, FileMode.OpenOrCreate, FileAccess.Write)
             Dim Sr As New StreamWriter(FS)
             ' OpenOrCreate starts at offset 0. Moving to the end before the write makes this an
             ' append instead of overwriting the start of the log.
             FS.Position = FS.Length
-            Sr.WriteLine(Txt)
+            Sr.WriteLine(Texte)
             Sr.Dispose()
             Sr.Close()
             Sr = Nothing

@@ -32,7 +32,7 @@ Module General
                 Sav_Fichier = "En cours..."
                 'On regarde si le dernier fichier a bien été récupéré
                 If Not IO.Directory.Exists(Repertoire_Sauvegarde_Sage & Format(Now, "yyyy-MM-dd")) Then
-                    DirectoryService.CopyDirectory(Repertoire_Source_Sage, Repertoire_Sauvegarde_Sage & Format(Now, "yyyy-MM-dd"))
+                    My.Computer.FileSystem.CopyDirectory(Repertoire_Source_Sage, Repertoire_Sauvegarde_Sage & Format(Now, "yyyy-MM-dd"))
                 End If
                 Sav_Fichier = "OK"
                 Afficher_Erreur("Sauvegarde des fichiers : OK")
