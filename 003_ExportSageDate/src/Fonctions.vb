@@ -43,13 +43,12 @@ Module Fonctions
     ' Permettre d'ajouter une ligne à un fichier texte
     Public Sub Ajouter_Ligne_Fichier(ByVal Nom_Fichier As String, ByVal Texte As String)
         Try
-            Dim donnees As String = Texte
             Dim f As New FileStream(Nom_Fichier, FileMode.OpenOrCreate, FileAccess.Write)
             Dim s As New StreamWriter(f)
             ' OpenOrCreate starts writing at offset 0, so moving to the end makes the write an
             ' append.
             f.Position = f.Length
-            s.WriteLine(donnees)
+            s.WriteLine(Texte)
             s.Dispose()
             s.Close()
             s = Nothing
