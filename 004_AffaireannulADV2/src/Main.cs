@@ -69,7 +69,7 @@ namespace Affaire_annuléé_ADV_2
                 // The reader keeps connectP busy for the whole loop, so the inserts run on the
                 // separate connectE connection.
                 SqlDataReader sqlReader = cmdSqlPilotage.ExecuteReader();
-                Main.Message_Log("Requete Pilotage : " + cmdSqlPilotage.CommandText.ToString());
+                Main.Message_Log("Requete Pilotage : " + cmdSqlPilotage.CommandText);
                 while (sqlReader.Read() == true)
                 {
 
@@ -110,7 +110,7 @@ namespace Affaire_annuléé_ADV_2
                 {
                     // Texte is only used here to size the trim. The dated line itself is written
                     // by the next call.
-                    Vider_Log(Flog, Conversions.ToString(DateAndTime.Now) + " : " + Mon_Text, 10 * 1000 * 1000);
+                    Vider_Log(Flog, DateAndTime.Now.ToString() + " : " + Mon_Text, 10 * 1000 * 1000);
                 }
                 Ajouter_Ligne_Fichier(Flog, Mon_Text, true);
             }
@@ -126,12 +126,10 @@ namespace Affaire_annuléé_ADV_2
         public static void Ajouter_Ligne_Fichier(string Nom_Fichier, string Texte, bool Add_Date = true)
         {
             FileStream myLogFile;
-            string monTexte;
             StreamWriter sw;
 
             try
             {
-                monTexte = Texte;
                 // OpenOrCreate does not truncate. Moving Position to the end before any write
                 // makes every call an append.
                 myLogFile = new FileStream(Nom_Fichier, FileMode.OpenOrCreate, FileAccess.Write);
@@ -139,11 +137,11 @@ namespace Affaire_annuléé_ADV_2
                 myLogFile.Position = myLogFile.Length;
                 if (Add_Date)
                 {
-                    sw.WriteLine(DateAndTime.Now.ToString() + " : " + monTexte);
+                    sw.WriteLine(DateAndTime.Now.ToString() + " : " + Texte);
                 }
                 else
                 {
-                    sw.WriteLine(monTexte);
+                    sw.WriteLine(Texte);
                 }
                 // Disposing the writer flushes the line to the file before the stream is closed.
                 sw.Dispose(); sw.Close(); sw = null;
@@ -171,7 +169,7 @@ namespace Affaire_annuléé_ADV_2
                 while (i < files.Length & IsOK == false)
                 {
                     fi = new FileInfo(files[i]);
-                    if (Operators.CompareString(fi.Extension, Extension, false) == 0)
+                    if (fi.Extension == Extension)
                     {
                         IsOK = true;
                     }
@@ -220,7 +218,7 @@ namespace Affaire_annuléé_ADV_2
                 if (monTexte.Length > Size_Limit)
                 {
                     // A trailing CRLF is removed before trimming.
-                    if (Operators.CompareString(Strings.Right(monTexte, 2), "\r\n", false) == 0)
+                    if (Strings.Right(monTexte, 2) == "\r\n")
                     {
                         monTexte = Strings.Left(monTexte, Strings.Len(monTexte) - 2);
                     }
@@ -264,7 +262,6 @@ namespace Affaire_annuléé_ADV_2
                 SmtpServer.Credentials = new NetworkCredential("<smtp-user>", "<smtp-password>");
                 SmtpServer.Port = 587;
                 SmtpServer.Host = "mail-server.example";
-                msg = new MailMessage();
                 msg.From = new MailAddress("service-si@company.example");
                 msg.To.Add("destinataire@company.example");
                 msg.CC.Add("copie@company.example");
@@ -282,7 +279,7 @@ namespace Affaire_annuléé_ADV_2
 
         public static void Creer_csv()
         {
-            SqlCommand cmdSqlExtract4;
+            SqlCommand cmdSqlExtract;
             DateTime DateJour;
             int nbLigne = 0;
             SqlDataReader sqlReader;
@@ -298,22 +295,21 @@ namespace Affaire_annuléé_ADV_2
                 Main.connectE.ConnectionString = CSExtract;
                 Main.connectE.Open();
                 Main.Message_Log("Connexion Extract_CH : " + Main.connectE.State.ToString());
-                cmdSqlExtract4 = new SqlCommand();
-                cmdSqlExtract4 = Main.connectE.CreateCommand();
+                cmdSqlExtract = Main.connectE.CreateCommand();
                 //Nombre de données à1 récupérer
-                cmdSqlExtract4.CommandText = "SELECT COUNT(*) as NB FROM Extract_CH.dbo.Affaire_annulee_ADV2 ";
-                cmdSqlExtract4.CommandText += " WHERE Date_annulation>=@Date_annulation;";
-                cmdSqlExtract4.Parameters.AddWithValue("@Date_annulation", Strings.FormatDateTime(DateJour, DateFormat.ShortDate));
-                sqlReader = cmdSqlExtract4.ExecuteReader();
+                cmdSqlExtract.CommandText = "SELECT COUNT(*) as NB FROM Extract_CH.dbo.Affaire_annulee_ADV2 ";
+                cmdSqlExtract.CommandText += " WHERE Date_annulation>=@Date_annulation;";
+                cmdSqlExtract.Parameters.AddWithValue("@Date_annulation", Strings.FormatDateTime(DateJour, DateFormat.ShortDate));
+                sqlReader = cmdSqlExtract.ExecuteReader();
                 // COUNT(*) always returns exactly one row, so a single Read is enough.
                 sqlReader.Read();
                 Main.Message_Log("Requete Extract_CH COUNT : " + sqlReader["NB"].ToString());
                 sqlReader.Close();
 
-                cmdSqlExtract4.CommandText = "SELECT Num_Affaire, Date_annulation, Motif_Ann FROM Affaire_annulee_ADV2 ";
-                cmdSqlExtract4.CommandText += " WHERE Date_annulation>=@Date_annulation ORDER BY Date_annulation DESC;";
-                sqlReader = cmdSqlExtract4.ExecuteReader();
-                Main.Message_Log("Requete Extract_CH : " + cmdSqlExtract4.CommandText.ToString());
+                cmdSqlExtract.CommandText = "SELECT Num_Affaire, Date_annulation, Motif_Ann FROM Affaire_annulee_ADV2 ";
+                cmdSqlExtract.CommandText += " WHERE Date_annulation>=@Date_annulation ORDER BY Date_annulation DESC;";
+                sqlReader = cmdSqlExtract.ExecuteReader();
+                Main.Message_Log("Requete Extract_CH : " + cmdSqlExtract.CommandText);
 
                 //Recherche du fichier CSV - initialisation
                 string ApplicationDirectory = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
@@ -337,10 +333,10 @@ namespace Affaire_annuléé_ADV_2
                     // then written as a short date.
                     Ajouter_Ligne_Fichier(FCsv, Strings.Trim(sqlReader["Num_Affaire"].ToString()) + ";" + Conversions.ToDate(Strings.Trim(sqlReader["Date_annulation"].ToString())).ToShortDateString() + ";" + Strings.Trim(sqlReader["Motif_Ann"].ToString()), false);
                 }
-                Main.Message_Log("Fichier créé - Nb élément : " + Conversions.ToString(nbLigne));
+                Main.Message_Log("Fichier créé - Nb élément : " + nbLigne);
 
                 sqlReader.Close();
-                cmdSqlExtract4.Dispose(); cmdSqlExtract4 = null;
+                cmdSqlExtract.Dispose(); cmdSqlExtract = null;
                 Main.connectE.Close();
 
             }
