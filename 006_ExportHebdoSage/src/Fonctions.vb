@@ -157,10 +157,10 @@ Module Fonctions
 
     ' If the string contains a value, return true.
     Public Function Is_String_a_int(ByVal value As String) As Boolean
-        Dim bool_value As Integer
+        Dim int_value As Integer
         ' True for any value Integer.TryParse accepts, zero and negatives included.
-        If Integer.TryParse(value, bool_value) Then
-            Select Case bool_value
+        If Integer.TryParse(value, int_value) Then
+            Select Case int_value
                 Case 0
                     Return True
                 Case Else

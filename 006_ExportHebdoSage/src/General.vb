@@ -7,7 +7,7 @@ Module General
             '***
             'Traitement interface client
             '***
-            Interface_Client.Traitment_Interface_Client()
+            Interface_Client.Traitement_Interface_Client()
             ' Reached only if the client export returned without throwing.
             Int_Client_OK = True
             Afficher_Erreur("Fermeture")

@@ -10,7 +10,7 @@ Module Interface_Client
     ''' Errors are logged, then rethrown so that the caller does not mark the export done; the
     ''' counts are logged only when the whole loop completes.
     ''' </summary>
-    Public Sub Traitment_Interface_Client()
+    Public Sub Traitement_Interface_Client()
         Try
             ''Chaines de connection
             Dim OcmdClient As OleDbCommand

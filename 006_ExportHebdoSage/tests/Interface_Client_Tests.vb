@@ -45,7 +45,7 @@ Public Class Interface_Client_Tests
         Sql &= "INSERT INTO Affaire_Service (Num_Affaire_Service, Num_Client, Type_Travaux_Habitat) VALUES ('S3', 'C3', 'Bilan avant achat'); INSERT INTO Facture_Client_Service VALUES ('S3', '" & Jour(-3) & "')"
         Parametrer(Sql)
 
-        Interface_Client.Traitment_Interface_Client()
+        Interface_Client.Traitement_Interface_Client()
 
         Dim Lignes As String() = File.ReadAllLines(Paramètres.Fichier_Hebdo_Client_Sortie)
         Array.Sort(Lignes)
@@ -66,13 +66,13 @@ Public Class Interface_Client_Tests
                                            "INSERT INTO MSYS_Client (Num_Client, Date_MAJ) VALUES ('C1', '" & Jour(-1) & "'); INSERT INTO Affaire_Travaux (Num_Affaire_Travaux, Num_Client, Etat_Affaire) VALUES ('T1', 'C1', 'Opération en cours')")
         Paramètres.Fichier_Hebdo_Client_Sortie = Path.Combine(Dossier, "absent", "Hebdo_Client.txt")
 
-        Interface_Client.Traitment_Interface_Client()
+        Interface_Client.Traitement_Interface_Client()
 
         Assert.Contains(Path.Combine(Dossier, "absent"), File.ReadAllText(Log))
 
         ' A Pilotage file without its tables: the failure reaches the caller.
         Parametrer("CREATE TABLE Autre (x integer)")
-        Assert.ThrowsAny(Of Exception)(Sub() Interface_Client.Traitment_Interface_Client())
+        Assert.ThrowsAny(Of Exception)(Sub() Interface_Client.Traitement_Interface_Client())
     End Sub
 
 End Class
