@@ -7,7 +7,7 @@ Module Fonctions
     Public Sub Vider_Log(ByVal Nom_Fichier As String, ByVal Texte As String)
         Try
             ' A log that does not exist yet has nothing to trim; the next write creates it.
-            If Not File.Exists(Nom_Fichier) Then Return
+            If Dir(Nom_Fichier) = "" Then Return
             ' Vérifier que le fichier ne contient pas plus de 1 Mo
             Dim Fichier As New StreamReader(Nom_Fichier)
             Dim Donnees_Log As String

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports Mono.Data.Sqlite
 Imports Export_Sage_Date
 
@@ -40,6 +41,21 @@ Public Class Axe2_Tests
         File.Delete(Log)
         Assert.Equal(";CMI_;A2;OP2", Fonctions.Recuperer_Axe2("A2"))
         Assert.Contains("Région absente sur le chantier A2", File.ReadAllText(Log))
+    End Sub
+
+    <Fact>
+    Public Sub Un_log_de_plus_de_1_Mo_ne_garde_que_ses_dernieres_lignes_entieres_et_le_message()
+        ' A few long lines: the loop cuts one line a pass.
+        Dim Ligne As New String("x"c, 39999)
+        File.WriteAllText(Log, String.Concat(Enumerable.Repeat(Ligne & vbLf, 30)))
+        Fonctions.Recuperer_Axe2("A2")
+        Dim Texte As String = File.ReadAllText(Log)
+        Assert.InRange(Texte.Length, 1, 131072)
+        Assert.EndsWith("Région absente sur le chantier A2" & Environment.NewLine, Texte)
+        ' The kept text begins at a line end: three whole old lines, then the message.
+        Dim Lignes As String() = Texte.Split(CChar(vbLf))
+        Assert.Equal(New String() {"", Ligne, Ligne, Ligne}, Lignes.Take(4))
+        Assert.Equal(6, Lignes.Length)
     End Sub
 
     <Fact>
